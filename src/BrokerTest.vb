@@ -163,7 +163,7 @@ Public Class BrokerTest
             Dim datClose = New Date(datNew.Year, datNew.Month, datNew.Day, 8, 45, 0)
             If datOld < datClose AndAlso datNew >= datClose Then
                 '換日，先刪除，再建新報價
-                dicQuote.Remove(instId, Nothing)
+                dicQuote.TryRemove(instId, Nothing)
                 newQuote(instId, price, time)
                 Exit Sub
             End If
@@ -277,14 +277,14 @@ Public Class BrokerTest
         Dim destinationPath As String = Path.Combine(MainForm.strPath, "Downloads", $"Daily_{strToday}.zip")
         ' A cached zip is reused; the download happens only when the file is missing.
         If File.Exists(destinationPath) Then
-            zipData = Await File.ReadAllBytesAsync(destinationPath)
+            zipData = Await Task.Run(Function() File.ReadAllBytes(destinationPath))
         Else
             Using client As New HttpClient()
                 url = $"https://www.taifex.com.tw/file/taifex/Dailydownload/DailydownloadCSV/Daily_{strToday}.zip"
                 Using response = Await client.GetAsync(url)
                     If response.IsSuccessStatusCode Then
                         zipData = Await client.GetByteArrayAsync(url)
-                        Await File.WriteAllBytesAsync(destinationPath, zipData)
+                        Await Task.Run(Sub() File.WriteAllBytes(destinationPath, zipData))
                     Else
                         zipData = Nothing
                         RaiseEvent OnError($"取得{strToday}期貨資料失敗")
@@ -306,7 +306,7 @@ Public Class BrokerTest
         '------Options-------------------------------------------
         destinationPath = Path.Combine(MainForm.strPath, "Downloads", $"OptionsDaily_{strToday}.zip")
         If File.Exists(destinationPath) Then
-            zipData = Await File.ReadAllBytesAsync(destinationPath)
+            zipData = Await Task.Run(Function() File.ReadAllBytes(destinationPath))
         Else
             url = $"https://www.taifex.com.tw/file/taifex/Dailydownload/OptionsDailydownloadCSV/OptionsDaily_{strToday}.zip"
             Using client As New HttpClient()
@@ -314,7 +314,7 @@ Public Class BrokerTest
                 Using response = Await client.GetAsync(url)
                     If response.IsSuccessStatusCode Then
                         zipData = Await client.GetByteArrayAsync(url)
-                        Await File.WriteAllBytesAsync(destinationPath, zipData)
+                        Await Task.Run(Sub() File.WriteAllBytes(destinationPath, zipData))
                     Else
                         ' Setting Nothing keeps the futures bytes from being parsed again as
                         ' options.

@@ -122,7 +122,7 @@ Partial Public Class MainForm
             Await Task.WhenAny(Task.WhenAll(lstTo), Task.Delay(2000))
         End If
     End Function
-    Private Async Sub OnQuote(q As Quote)
+    Private Async Sub OnQuote(q As Quote) Handles testBroker.OnQuote
         Dim drS As Strategy = Nothing
         dicStrategy.TryGetValue(q.instId, drS)
 

@@ -146,7 +146,7 @@ Partial Public Class MainForm
                     addText($"{drS.instId} 換算指數{drS.priceInIndex}低於自設下限{drS.stopDown}")
                     ' Cancellation runs alongside the flattening order, and active is cleared
                     ' first so the strategy is saved as stopped.
-                    Dim tskCancel = Task.Run(Function() drS.CancelQuoteCts())
+                    Dim tskCancel = Task.Run(Sub() drS.CancelAndDisposeQuoteCts())
                     drS.active = False
                     Await clearInventory(drS)
                     Await tskCancel

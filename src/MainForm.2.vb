@@ -12,9 +12,6 @@ Partial Public Class MainForm
     Private Shared ReadOnly ReplyProps As System.Reflection.PropertyInfo()
     Public Shared strPath As String
 
-    Private Property broker As IOrder
-    Private Property kgiBroker As KGI
-
     ''' <summary>
     ''' Columns follow ReplyProps order plus a trailing yyyyMMdd date. The test broker skips replies
     ''' that carry a WEBID.
@@ -507,18 +504,18 @@ Partial Public Class MainForm
             ' Month key is the first six characters of the TXF strategy's endDay.
             Dim strM As String = dicStrategy(strTXF).endDay.Substring(0, 6)     ' 目前月份
             ' "And" rather than AndAlso, so every later request is still sent after one fails.
-            If plan.OffsetTXFtoLong <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.SendReciprocateRequest(strM, plan.OffsetTXFtoLong)     ' 需要新的互抵？
-            If plan.ReciprocateTXFLong3 <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "3"c, plan.ReciprocateTXFLong3)       ' 大小互抵部份
-            If plan.ReciprocateTXFLong2 <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "2"c, plan.ReciprocateTXFLong2)
-            If plan.ReciprocateTXFShort1 <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "1"c, plan.ReciprocateTXFShort1)
-            If plan.ReciprocateTXFShort0 <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "0"c, plan.ReciprocateTXFShort0)
-            If plan.ReciprocateMXFShort1 <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("MXF", strM, "Y"c, plan.ReciprocateMXFShort1)       ' 大小互抵部份
+            If plan.twstxToMX <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.SendReciprocateRequest(strM, plan.twstxToMX)     ' 需要新的互抵？
+            If plan.twstxToTm <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "3"c, plan.twstxToTm)       ' 大小互抵部份
+            If plan.tmToMX <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "2"c, plan.tmToMX)
+            If plan.mxResidue20 <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "1"c, plan.mxResidue20)
+            If plan.mxResidue4 <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "0"c, plan.mxResidue4)
+            If plan.mxCancel <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("MXF", strM, "Y"c, plan.mxCancel)       ' 大小互抵部份
         End If
 
         If boolSuccess Then
-            dicStrategy(strTXF).balance = plan.Item7
-            dicStrategy(strMXF).balance = plan.Item8
-            dicStrategy(strTMF).balance = plan.Item9
+            dicStrategy(strTXF).balance = plan.Tx_Final
+            dicStrategy(strMXF).balance = plan.MXTM_Final.Item1
+            dicStrategy(strTMF).balance = plan.MXTM_Final.Item2
         Else
             addText("大、小、微台互抵改帳失敗")
         End If

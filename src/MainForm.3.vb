@@ -149,8 +149,8 @@ Partial Public Class MainForm
                 lstTask.Add(CancelAll(strAlgo))
             Next
         Else
-            For Each str In (From od In dicOrder.Values
-                             Where od.status = "new" AndAlso od.instId = strInstId
+            For Each str As String In (From od In dicOrder.Values
+                             Where od.boolAsync AndAlso od.instId = strInstId
                              ).Select(Function(od) od.orderId)
 
                 lstTask.Add(CancelOrder(str))
@@ -171,11 +171,11 @@ Partial Public Class MainForm
             Dim od = dicOrder(strOrderId)
             ' The handler is detached so removed orders stop raising events into the form.
             RemoveHandler od.PropertyChanged, AddressOf od_PropertyChanged
-            dicOrder.Remove(strOrderId, od)
+            dicOrder.TryRemove(strOrderId, od)
             bindingOrder.Remove(od)
         Next
     End Sub
-    Private Sub kgiBroker_OnAccount(lstAcc As List(Of String))
+    Private Sub kgiBroker_OnAccount(lstAcc As List(Of String)) Handles kgiBroker.OnAccount
         ' Invoke blocks the calling thread until the UI thread has run the handler.
         If InvokeRequired Then
             Invoke(Sub() kgiBroker_OnAccount(lstAcc))
@@ -204,7 +204,7 @@ Partial Public Class MainForm
             End If
         End If
     End Sub
-    Private Sub broker_OnError(strMsg As String)
+    Private Sub broker_OnError(strMsg As String) Handles testBroker.OnError
         addText(strMsg)
     End Sub
     Private Sub cbStartWork_CheckedChanged(sender As Object, e As EventArgs) Handles cbStartWork.CheckedChanged
@@ -276,7 +276,7 @@ Partial Public Class MainForm
             Next
         End If
     End Sub
-    Private Sub kgiBroker_OnBalance(accountId As String, balance As Dictionary(Of String, Integer))
+    Private Sub kgiBroker_OnBalance(accountId As String, balance As Dictionary(Of String, Integer)) Handles kgiBroker.OnBalance
         If InvokeRequired Then
             ' BeginInvoke does not block the broker thread, unlike the account and equity
             ' handlers.
@@ -295,7 +295,7 @@ Partial Public Class MainForm
             End If
         End If
     End Sub
-    Private Sub kgiBroker_OnEquity(accountId As String, equity As Decimal)
+    Private Sub kgiBroker_OnEquity(accountId As String, equity As Decimal) Handles kgiBroker.OnEquity
         If InvokeRequired Then
             Invoke(Sub() kgiBroker_OnEquity(accountId, equity))
         Else

@@ -109,13 +109,13 @@ Partial Public Class MainForm
         fHandOrder.Show()
     End Sub
 
-    Private Sub kgiBroker_OnError(strMsg As String)
+    Private Sub kgiBroker_OnError(strMsg As String) Handles kgiBroker.OnError
         If broker IsNot kgiBroker Then
             addText(strMsg)
         End If
     End Sub
 
-    Private Sub kgiQuoter_OnError(strMsg As String)
+    Private Sub kgiQuoter_OnError(strMsg As String) Handles kgiQuoter.OnError
 
         If quoter IsNot kgiQuoter Then
             addText(strMsg)
@@ -232,7 +232,7 @@ Partial Public Class MainForm
                 ' Detaches the handler before the order leaves the list, so later status changes
                 ' no longer reach the grid code.
                 RemoveHandler od.PropertyChanged, AddressOf od_PropertyChanged
-                dicOrder.Remove(fd, od)
+                dicOrder.TryRemove(fd, od)
                 bindingOrder.Remove(od)
             End If
         Next

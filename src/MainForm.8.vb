@@ -65,7 +65,7 @@ Partial Public Class MainForm
         btnChangeInv.Enabled = rbTestBroker.Checked
         nudInv.Enabled = rbTestBroker.Checked
     End Sub
-    Private Async Sub kgiQuoter_OnStatus(strM As String)
+    Private Async Sub kgiQuoter_OnStatus(strM As String) Handles kgiQuoter.OnStatus
         Select Case strM
             Case Is = "login_ready"
                 Dim lstKeys1 = dicQuote.Keys.ToList

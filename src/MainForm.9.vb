@@ -44,7 +44,7 @@ Partial Public Class MainForm
         End If
     End Function
 
-    Private Async Sub kgiQuoter_OnSession(strInstId As String, status As String, session As String)
+    Private Async Sub kgiQuoter_OnSession(strInstId As String, status As String, session As String) Handles kgiQuoter.OnSession
         ' A new product starts with an empty state, so its first status, whatever the value, is
         ' always handled.
         If dicSession.ContainsKey(strInstId) = False Then dicSession.Add(strInstId, "")
@@ -95,7 +95,7 @@ Partial Public Class MainForm
                         If {"TMF", "MXF", "TXF"}.Contains(strProductType) = False Then
                             Invoke(
                             Sub()
-                                Product(strInstId).active(cbStartWork.Checked)
+                                startStrategy(strInstId)
                             End Sub)
                         End If
 
@@ -117,7 +117,7 @@ Partial Public Class MainForm
 
 #Region "交易"
 
-    Private Async Sub kgiBroker_OnLogin(strMsg As String)
+    Private Async Sub kgiBroker_OnLogin(strMsg As String) Handles kgiBroker.OnLogin
         Dim strTemp As String = strMsg
         Select Case strTemp
             Case "login_ready"

@@ -312,6 +312,15 @@ Public Class Strategy
     ''' </summary>
     Property ratio As Decimal
     Property endDay As String = ""
+
+    ''' <summary>
+    ''' 觸及自設上限而停止時，以 ToastForm 告知使用者；交給主視窗顯示後即返回，不阻塞下單流程。
+    ''' </summary>
+    Sub Message()
+        Dim mf = Application.OpenForms.OfType(Of MainForm).FirstOrDefault()
+        If mf Is Nothing Then Return
+        mf.BeginInvoke(Sub() Call New ToastForm("策略停止", $"{instId} 換算指數{priceInIndex}高於自設上限{stopUp}，策略已停止").Show())
+    End Sub
     ''' <summary>
     ''' The event is raised on the setter's thread, and WinForms bindings expect that to be the UI
     ''' thread.

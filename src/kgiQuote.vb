@@ -121,7 +121,7 @@ Public Class kgiQuote
 
     End Sub
 
-    Private tcsQueryClosePrice As TaskCompletionSource = Nothing
+    Private tcsQueryClosePrice As TaskCompletionSource(Of Boolean) = Nothing
     Private recoverData As Integer = 0
     Private tcsSession As New Dictionary(Of String, TaskCompletionSource(Of Boolean))
 
@@ -130,7 +130,7 @@ Public Class kgiQuote
             Case COM_STATUS.CS_READY
                 qcom.LoadTaifexProductXML()
                 RaiseEvent OnStatus("login_ready")
-                If tcsLogin IsNot Nothing Then tcsLogin.SetResult()
+                If tcsLogin IsNot Nothing Then tcsLogin.SetResult(True)
 
             Case COM_STATUS.CS_WAIT_LOGIN
                 connectEvent.Set()
@@ -143,13 +143,13 @@ Public Class kgiQuote
             Case COM_STATUS.CS_CONNECT_ERROR
                 RaiseEvent OnError($"報價斷線: {Text.Encoding.UTF8.GetString(msg)}")
 
-                If tcsLogout IsNot Nothing Then tcsLogout.SetResult()
+                If tcsLogout IsNot Nothing Then tcsLogout.SetResult(True)
 
             Case COM_STATUS.CS_TEST_MODE
             Case COM_STATUS.CS_RECOVERY_DATA
                 recoverData += 1
                 If recoverData = 2 Then
-                    If tcsQueryClosePrice IsNot Nothing Then tcsQueryClosePrice.SetResult()
+                    If tcsQueryClosePrice IsNot Nothing Then tcsQueryClosePrice.SetResult(True)
                 End If
 
             Case Else
@@ -161,7 +161,7 @@ Public Class kgiQuote
     Public Async Function QueryClosePrice() As Task
         ' 如果當下沒有任何 quote 指令在執行，才執行 QueryClosePrice() 指令
         If tcsQueryClosePrice Is Nothing Then
-            tcsQueryClosePrice = New TaskCompletionSource()
+            tcsQueryClosePrice = New TaskCompletionSource(Of Boolean)()
             qcom.RetriveClosePrice()
         End If
 
@@ -194,14 +194,14 @@ Public Class kgiQuote
 
     End Function
 
-    Private tcsLogin As TaskCompletionSource = Nothing
-    Private tcsLogout As TaskCompletionSource = Nothing
+    Private tcsLogin As TaskCompletionSource(Of Boolean) = Nothing
+    Private tcsLogout As TaskCompletionSource(Of Boolean) = Nothing
 
     Friend Async Function login() As Task
         If tcsLogin IsNot Nothing Then
             RaiseEvent OnError("報價已在登入中")
         Else
-            tcsLogin = New TaskCompletionSource()
+            tcsLogin = New TaskCompletionSource(Of Boolean)()
             connectEvent.Reset()
             Try
                 qcom.Connect("iquote.kgi.com.tw", 8000)
@@ -230,7 +230,7 @@ Public Class kgiQuote
         If tcsLogout IsNot Nothing Then
             RaiseEvent OnError("報價原本就已在登出中")
         Else
-            tcsLogout = New TaskCompletionSource()
+            tcsLogout = New TaskCompletionSource(Of Boolean)()
             RaiseEvent OnError("報價登出中")
             Try
                 qcom.Logout()
