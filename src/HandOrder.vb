@@ -6,8 +6,8 @@ Public Class HandOrder
 
     Private ReadOnly mf As MainForm
     Private ReadOnly tbxInstId As New TextBox With {.Location = New Point(60, 12), .Size = New Size(120, 23)}
-    Private ReadOnly rbBuy As New RadioButton With {.Text = "買", .Location = New Point(60, 42), .AutoSize = True, .Checked = True}
-    Private ReadOnly rbSell As New RadioButton With {.Text = "賣", .Location = New Point(120, 42), .AutoSize = True}
+    Private ReadOnly rbBuy As New RadioButton With {.Text = "買", .Location = New Point(60, 42), .Size = New Size(50, 23), .Checked = True}
+    Private ReadOnly rbSell As New RadioButton With {.Text = "賣", .Location = New Point(120, 42), .Size = New Size(50, 23)}
     Private ReadOnly tbxPrice As New TextBox With {.Location = New Point(60, 72), .Size = New Size(120, 23)}
     Private ReadOnly tbxVol As New TextBox With {.Location = New Point(60, 102), .Size = New Size(120, 23)}
     Private WithEvents btnSend As New Button With {.Text = "送出", .Location = New Point(60, 134), .Size = New Size(120, 27)}

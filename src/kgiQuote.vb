@@ -30,7 +30,7 @@ Public Class kgiQuote
         ' 註冊字碼頁編碼提供者
         Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
 
-        qcom = New QuoteCom("iquote.kgi.com.tw", 8000, "API", "<QUOTE_TOKEN>")
+        qcom = New QuoteCom(If(System.Configuration.ConfigurationManager.AppSettings("QuoteHost"), "iquote.kgi.com.tw"), CInt(If(System.Configuration.ConfigurationManager.AppSettings("QuotePort"), "8000")), "API", "<QUOTE_TOKEN>")
 
         AddHandler qcom.OnRcvMessage, AddressOf qcom_OnRcvMessage    ' 註冊收值事件
         AddHandler qcom.OnGetStatus, AddressOf qcom_OnGetStatus      ' 註冊主機狀態事件
@@ -204,7 +204,7 @@ Public Class kgiQuote
             tcsLogin = New TaskCompletionSource(Of Boolean)()
             connectEvent.Reset()
             Try
-                qcom.Connect("iquote.kgi.com.tw", 8000)
+                qcom.Connect(If(System.Configuration.ConfigurationManager.AppSettings("QuoteHost"), "iquote.kgi.com.tw"), CInt(If(System.Configuration.ConfigurationManager.AppSettings("QuotePort"), "8000")))
             Catch ex As Exception
                 RaiseEvent OnError($"報價連線錯誤：{ex.Message}")
             End Try
