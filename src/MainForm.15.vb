@@ -2,7 +2,8 @@ Partial Public Class MainForm
     Inherits Form
 
     ' 策略列的 修改 / 檢視；TXF、MXF、TMF 列的格子是空字串，不開視窗
-    Private Sub dgvStrategy_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvStrategy.CellClick
+    ' 用 CellContentClick（放開滑鼠時）：Mono 的 CellClick 在按下時觸發，對話框關閉後下一次點擊會被吃掉
+    Private Sub dgvStrategy_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvStrategy.CellContentClick
         If e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Return
         Dim strCol = dgvStrategy.Columns(e.ColumnIndex).Name
         If strCol <> "Details" AndAlso strCol <> "Orders" Then Return

@@ -1,28 +1,49 @@
+Imports System.Configuration
+Imports System.IO
 Imports System.Reflection
 Imports System.Threading
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' 以程式本身的方式啟動 MainForm：自有 UI 執行緒上 Application.Run，測試經 Invoke 操作控制項。
+''' 以程式本身的方式啟動 MainForm。Mono 的 WinForms 同步內容只屬於第一個 UI 執行緒，
+''' 所以整個測試程序共用一條執行 Application.Run 的 UI 執行緒，每個測試在其上開一個新的主視窗。
 ''' </summary>
 Public Class App
     Implements IDisposable
 
     Public Form As MainForm
-    Private ReadOnly th As Thread
+    ''' <summary>
+    ''' UI 執行緒上未處理的例外
+    ''' </summary>
+    Public Shared ReadOnly Errors As New List(Of String)
+    Private Shared host As Form
 
-    Sub New()
-        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+    Private Shared Function startUI() As Form
         Dim ready As New ManualResetEventSlim(False)
-        th = New Thread(Sub()
-                            Form = New MainForm()
-                            AddHandler Form.Shown, Sub() ready.Set()
-                            Application.Run(Form)
-                        End Sub)
+        Dim th As New Thread(Sub()
+                                 AddHandler Application.ThreadException, Sub(o, e) Errors.Add(e.Exception.ToString())
+                                 host = New Form With {.ShowInTaskbar = False, .Opacity = 0}
+                                 AddHandler host.Shown, Sub() ready.Set()
+                                 Application.Run(host)
+                             End Sub)
         th.SetApartmentState(ApartmentState.STA)
         th.IsBackground = True
         th.Start()
+        ready.Wait(30000)
+        Return host
+    End Function
+
+    Sub New()
+        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+        If host Is Nothing Then startUI()
+        Errors.Clear()
+        Dim ready As New ManualResetEventSlim(False)
+        host.Invoke(Sub()
+                        Form = New MainForm()
+                        AddHandler Form.Shown, Sub() ready.Set()
+                        Form.Show()
+                    End Sub)
         Assert.True(ready.Wait(30000), "主視窗未開啟")
     End Sub
 
@@ -79,11 +100,35 @@ Public Class App
         Return Until(Function() Form.lstR.Items.Cast(Of String).Any(Function(m) m.Contains(text)), ms)
     End Function
 
+    Public Server As KgiServer.Server
+    ''' <summary>
+    ''' 在設定（App.config）指向的本機埠啟動 KGI 替身伺服器，再以 btnLogin 登入直到策略與控制項就緒
+    ''' </summary>
+    Sub Login(Optional strId As String = "A123456789", Optional strPw As String = "pw")
+        Server = New KgiServer.Server(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "kgi_data.txt"))
+        Server.Start(CInt(ConfigurationManager.AppSettings("TradePort")))
+        UI(Sub()
+               Form.tbxID.Text = strId
+               Form.tbxPW.Text = strPw
+               Form.btnLogin.PerformClick()
+           End Sub)
+        If strId <> "" AndAlso strPw <> "" Then
+            Assert.True(Until(Function() Form.pnlControl.Enabled AndAlso Form.dgvStrategy.Rows.Count >= 3, 30000), $"登入未完成：{Form.dgvStrategy.Rows.Count} " & String.Join(" | ", Messages()) & String.Join(" | ", Errors))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' 替身伺服器的一行輸入（quote / session ...）
+    ''' </summary>
+    Function Feed(strLine As String) As String
+        Return Server.Feed(strLine)
+    End Function
+
     Sub Dispose() Implements IDisposable.Dispose
         Try
             Form.Invoke(Sub() Form.Close())
         Catch
         End Try
-        th.Join(10000)
+        Server?.Stop()
     End Sub
 End Class
