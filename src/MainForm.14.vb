@@ -14,6 +14,8 @@ Partial Public Class MainForm
     End Sub
 
     Sub New()
+        ' 版面以 9pt 字型設計（AutoScaleDimensions 7x15），net48 預設字型較小會把按鈕縮到放不下文字
+        Font = New Font(Font.FontFamily, 9.0!)
         InitializeComponent()
 
         args = Environment.GetCommandLineArgs().Skip(1).ToArray()

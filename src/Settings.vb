@@ -5,6 +5,7 @@ Public Class Settings
     Sub New(stra As Strategy)
 
         ' 此為設計工具所需的呼叫。
+        Font = New Font(Font.FontFamily, 9.0!)
         InitializeComponent()
 
         ' 在 InitializeComponent() 呼叫之後加入任何初始設定。
