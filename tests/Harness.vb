@@ -105,7 +105,7 @@ Public Class App
     ''' 在設定（App.config）指向的本機埠啟動 KGI 替身伺服器，再以 btnLogin 登入直到策略與控制項就緒
     ''' </summary>
     Sub Login(Optional strId As String = "A123456789", Optional strPw As String = "pw")
-        Server = New KgiServer.Server(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "kgi_data.txt"))
+        Server = New KgiServer.Server(testData())
         Server.Start(CInt(ConfigurationManager.AppSettings("TradePort")))
         UI(Sub()
                Form.tbxID.Text = strId
@@ -116,6 +116,35 @@ Public Class App
             Assert.True(Until(Function() Form.pnlControl.Enabled AndAlso Form.dgvStrategy.Rows.Count >= 3, 30000), $"登入未完成：{Form.dgvStrategy.Rows.Count} " & String.Join(" | ", Messages()) & String.Join(" | ", Errors))
         End If
     End Sub
+
+    ''' <summary>
+    ''' 測試用資料檔：帳號照 kgi_data.txt，各商品的契約換成本月起三個月（第三個星期三到期），測試不隨日期過期
+    ''' </summary>
+    Private Shared Function testData() As String
+        Dim strData = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "kgi_data.txt")
+        Dim lstLine = File.ReadAllLines(strData).Where(Function(l) Not l.StartsWith("contract|")).ToList()
+        For Each strRow In File.ReadAllLines(strData).Where(Function(l) l.StartsWith("contract|")).GroupBy(Function(l) l.Split("|"c)(2)).Select(Function(g) g.First())
+            Dim f = strRow.Split("|"c)
+            For i = 0 To 2
+                Dim m = New Date(Today.Year, Today.Month, 1).AddMonths(i)
+                f(1) = $"{f(2)}{Chr(64 + m.Month)}{m.Year Mod 10}"
+                f(6) = Format(m.AddDays((10 - m.DayOfWeek) Mod 7 + 14), "yyyyMMdd")
+                lstLine.Add(String.Join("|", f))
+            Next
+        Next
+        Dim strFile = Path.Combine(Path.GetTempPath(), "kgi_test_data.txt")
+        File.WriteAllLines(strFile, lstLine)
+        Return strFile
+    End Function
+
+    ''' <summary>
+    ''' 商品（TXF、MXF、TMF、CDF、DHF）在測試資料中未到期的近月契約代碼
+    ''' </summary>
+    Shared Function Near(strCode As String) As String
+        Dim m = New Date(Today.Year, Today.Month, 1)
+        If m.AddDays((10 - m.DayOfWeek) Mod 7 + 14) < Today Then m = m.AddMonths(1)
+        Return $"{strCode}{Chr(64 + m.Month)}{m.Year Mod 10}"
+    End Function
 
     ''' <summary>
     ''' 替身伺服器的一行輸入（quote / session ...）

@@ -4,13 +4,18 @@ Public Class KgiTests
         Using app As New App
             app.Login()
             Dim ids = app.UI(Function() app.Form.dicStrategy.Keys.ToList())
-            Assert.Contains("TXFL6", ids)
-            Assert.Contains("MXFL6", ids)
-            Assert.Contains("TMFL6", ids)
+            Assert.Contains(App.Near("TXF"), ids)
+            Assert.Contains(App.Near("MXF"), ids)
+            Assert.Contains(App.Near("TMF"), ids)
             Assert.True(app.Until(Function() app.Form.cbComm.Items.Count > 0))
             Assert.Equal("登出", app.UI(Function() app.Form.btnLogin.Text))
             Assert.True(app.HasMessage("沒有可用的交易帳號"))
             Assert.False(app.UI(Function() app.Form.rbKgiBroker.Enabled))
+
+            app.UI(Sub() app.Form.btnLogin.PerformClick())
+            Assert.True(app.Until(Function() app.Member(Of KGI)("kgiBroker").brokerStatus() = "disconnected" AndAlso
+                                      app.Member(Of kgiQuote)("kgiQuoter").quoterStatus() <> "login_ready"))
+            Assert.Equal("登入", app.UI(Function() app.Form.btnLogin.Text))
         End Using
     End Sub
 End Class
