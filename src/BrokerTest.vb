@@ -124,7 +124,7 @@ Public Class BrokerTest
         frmMain.Invoke(Sub() RaiseEvent OnReply(rpl))
         ' This blocks the calling thread until pauseEvent is set; it starts set, so it waits only
         ' after a Reset.
-        If frmMain.cbOneByOne.Checked Then pauseEvent.WaitOne()
+        If frmMain.cbOneByOne.Checked Then pauseEvent.WaitOne() : pauseEvent.Reset()
     End Sub
     Private Function copyOrder2Reply(od As Order) As Reply
         Return New Reply() With {.bookId = od.bookId, .code = 0,
@@ -136,7 +136,7 @@ Public Class BrokerTest
         ' Bid and ask are a fixed ±0.1% around the price, e.g. 20000 gives ask 20020 and bid
         ' 19980; avol and bvol of 1 let the depth checks in compareQandO pass.
         Dim q As New Quote() With {.instId = instId, .price = price, .tick = 0.0001D,
-            .ask = price * 1.001, .avol = 1, .bid = price * 0.999, .bvol = 1, .down = frmMain.getTick(instId, 0.000000001), .up = 1000000, .tim = time}
+            .ask = price * 1.001, .avol = 1, .bid = price * 0.999, .bvol = 1, .down = frmMain.getTick(instId, 0.000000001), .up = 1000000, .tim = time, .isTick = True, .isBidAsk = True}
         ' Orders are only scanned when this call added the entry.
         If dicQuote.TryAdd(instId, q) Then
             For Each o In dicOrder.Values

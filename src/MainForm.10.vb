@@ -75,7 +75,7 @@ lblTimer_Text:
             .ask = strs(2),
             .price = strs(3),
             .up = strs(4),
-            .down = strs(5)
+            .down = strs(5), .isTick = True, .isBidAsk = True, .isUpDown = True
         }
         Await kgiQuoter_OnQuote(quote)
     End Sub
@@ -94,7 +94,7 @@ lblTimer_Text:
             .ask = nudCDF.Value + cdf,
             .price = nudCDF.Value,
             .up = 1000000,
-            .down = 0
+            .down = 0, .isTick = True, .isBidAsk = True, .isUpDown = True
             }
         Await kgiQuoter_OnQuote(quote)
     End Sub
@@ -114,7 +114,7 @@ lblTimer_Text:
                 .ask = nudTMF.Value + 1,
                 .price = nudTMF.Value,
                 .up = 1000000,
-                .down = 0
+                .down = 0, .isTick = True, .isBidAsk = True, .isUpDown = True
                 }
             Await kgiQuoter_OnQuote(quote)
         Next

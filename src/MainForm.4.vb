@@ -268,9 +268,8 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub btnNextOne_Click(sender As Object, e As EventArgs) Handles btnNextOne.Click
-        ' Set followed at once by Reset lets the waiting step through, then pauses again.
+        ' The released fill resets the event itself (falseFilled), so the next fill pauses again.
         testBroker.pauseEvent.Set()
-        testBroker.pauseEvent.Reset()
     End Sub
 
     Private Sub btnRemoveStrategy_Click(sender As Object, e As EventArgs) Handles btnRemoveStrategy.Click

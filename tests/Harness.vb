@@ -161,3 +161,14 @@ Public Class App
         Server?.Stop()
     End Sub
 End Class
+
+''' <summary>
+''' 測試資料中各商品未到期的近月契約代碼
+''' </summary>
+Public Module Contracts
+    Public ReadOnly TXF As String = App.Near("TXF")
+    Public ReadOnly MXF As String = App.Near("MXF")
+    Public ReadOnly TMF As String = App.Near("TMF")
+    Public ReadOnly CDF As String = App.Near("CDF")
+    Public ReadOnly DHF As String = App.Near("DHF")
+End Module
