@@ -144,6 +144,7 @@ Partial Public Class MainForm
                 If q.price <> q0.price Then q0.price = q.price
                 If q.tick > 0 Then q0.tick = q.tick
                 If q.open > 0 Then q0.open = q.open
+                SyncTick(q.instId)
             End If
 
             If q.high > 0 Then q0.high = q.high

@@ -11,9 +11,17 @@ Public Class BacktestTests
     ''' </summary>
     Private Shared Sub putDailyZips(ParamArray rows() As String)
         writeZip($"Daily_{datDay:yyyy_MM_dd}.zip", {"成交日期,商品代號,到期月份(週別),成交時間,成交價格,成交數量(B+S),近月價格,遠月價格,開盤集合競價"}.
-                 Concat(rows.Select(Function(r) $"{datDay:yyyyMMdd},TX     ,202612     ,{r},1,-,-, ")))
+                 Concat(rows.Select(Function(r) $"{datDay:yyyyMMdd},TX     ,{txfMonth()}     ,{r},1,-,-, ")))
         writeZip($"OptionsDaily_{datDay:yyyy_MM_dd}.zip", {"成交日期,商品代號,履約價,到期月份(週別),買賣權別,成交時間,成交價格,成交數量(B or S),開盤集合競價", ""})
     End Sub
+
+    ''' <summary>
+    ''' 近月台指期契約代碼的到期月份 yyyyMM（例 TXFL6 -> 202612）
+    ''' </summary>
+    Private Shared Function txfMonth() As String
+        Dim intMonth = Asc(TXF(3)) - 64
+        Return $"{If(intMonth < Today.Month, Today.Year + 1, Today.Year)}{intMonth:00}"
+    End Function
 
     Private Shared Sub writeZip(strName As String, lines As IEnumerable(Of String))
         Using fs = File.Create(Path.Combine(MainForm.strPath, "Downloads", strName)),
@@ -47,8 +55,8 @@ Public Class BacktestTests
             app.UI(Sub() app.Form.btnDailyTest.PerformClick())
             Assert.True(app.HasMessage($"{datDay:yyyy_MM_dd}期貨檔案完成"))
             Assert.True(app.HasMessage($"{datDay:yyyy_MM_dd}選擇權檔案完成"))
-            Assert.True(app.Until(Function() app.Form.dicStrategy("TXFL6").price = 23005D))
-            Assert.Equal(23005D, app.UI(Function() app.Member(Of Dictionary(Of String, Quote))("dicQuote")("TXFL6").price))
+            Assert.True(app.Until(Function() app.Form.dicStrategy(TXF).price = 23005D))
+            Assert.Equal(23005D, app.UI(Function() app.Member(Of Dictionary(Of String, Quote))("dicQuote")(TXF).price))
             Assert.Equal(datDay.AddDays(1), app.UI(Function() app.Form.dtStart.Value.Date))
         End Using
     End Sub
@@ -64,7 +72,7 @@ Public Class BacktestTests
                        app.Form.cbOneByOne.Checked = True
                    End Sub)
             For Each dblPrice In {22990.0, 22980.0}
-                Assert.True(CBool(app.Call("SendOrder", "TXFL6", "buy", dblPrice, 1.0, "limit", "")))
+                Assert.True(CBool(app.Call("SendOrder", TXF, "buy", dblPrice, 1.0, "limit", "")))
             Next
             Dim dicOrder = app.Member(Of Concurrent.ConcurrentDictionary(Of String, Order))("dicOrder")
             Dim filled As Func(Of Integer) = Function() dicOrder.Values.Where(Function(o) o.status = "filled").Count()
@@ -79,7 +87,7 @@ Public Class BacktestTests
             Assert.False(app.HasMessage("期貨檔案完成", 300))
             app.UI(Sub() app.Form.btnNextOne.PerformClick())
             Assert.True(app.HasMessage("期貨檔案完成"))
-            Assert.Equal(2, app.UI(Function() app.Form.dicStrategy("TXFL6").balance))
+            Assert.Equal(2, app.UI(Function() app.Form.dicStrategy(TXF).balance))
         End Using
     End Sub
 
@@ -95,12 +103,12 @@ Public Class BacktestTests
                    End Sub)
             Assert.True(app.Until(Function() app.Form.btnLogin.Text = "登入" AndAlso app.Form.nudTMF.Enabled))
             app.UI(Sub()
-                       app.Form.tbxTMF.Text = "TMFL6,22990,22992,22991,25300,20700"
+                       app.Form.tbxTMF.Text = $"{TMF},22990,22992,22991,25300,20700"
                        app.Form.btnQuoteTMF.PerformClick()
                    End Sub)
-            Dim q = app.UI(Function() app.Member(Of Dictionary(Of String, Quote))("dicQuote")("TMFL6"))
+            Dim q = app.UI(Function() app.Member(Of Dictionary(Of String, Quote))("dicQuote")(TMF))
             Assert.True(app.Until(Function() q.bid = 22990D AndAlso q.ask = 22992D AndAlso q.price = 22991D), $"{q.bid} {q.ask} {q.price}")
-            Assert.Equal(22991D, app.UI(Function() app.Form.dicStrategy("TMFL6").price))
+            Assert.Equal(22991D, app.UI(Function() app.Form.dicStrategy(TMF).price))
             Assert.Equal(22990D, app.UI(Function() app.Form.dgvInfo.Rows.Cast(Of DataGridViewRow).First(Function(r) r.DataBoundItem Is q).Cells("bid").Value))
         End Using
     End Sub

@@ -7,14 +7,14 @@ Public Class StrategyFileTests
         Using app As New App
             app.Login()
             app.UI(Sub() app.Form.cbComm.SelectedItem = app.Form.cbComm.Items.Cast(Of String).First(Function(s) s.StartsWith("CDF")))
-            Assert.True(app.UI(Function() app.Form.cbInstId.Items.Contains("CDFL6")))
+            Assert.True(app.UI(Function() app.Form.cbInstId.Items.Contains(CDF)))
             app.UI(Sub()
-                       app.Form.cbInstId.SelectedItem = "CDFL6"
+                       app.Form.cbInstId.SelectedItem = CDF
                        app.Form.btnNewStrategy.PerformClick()
                    End Sub)
-            Assert.True(app.Until(Function() app.Form.dgvStrategy.Rows.Cast(Of DataGridViewRow).Any(Function(r) CType(r.DataBoundItem, Strategy).instId = "CDFL6")))
+            Assert.True(app.Until(Function() app.Form.dgvStrategy.Rows.Cast(Of DataGridViewRow).Any(Function(r) CType(r.DataBoundItem, Strategy).instId = CDF)))
             Dim cells = app.UI(Function()
-                                   Dim rw = app.Form.dgvStrategy.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, Strategy).instId = "CDFL6")
+                                   Dim rw = app.Form.dgvStrategy.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, Strategy).instId = CDF)
                                    Return {rw.Cells("Details").Value, rw.Cells("Orders").Value}
                                End Function)
             Assert.Equal({"修改", "檢視"}, cells)
@@ -28,34 +28,34 @@ Public Class StrategyFileTests
         Next
         Using app As New App
             app.Login()
-            Dim txf = app.UI(Function() app.Form.dicStrategy("TXFL6"))
+            Dim straTxf = app.UI(Function() app.Form.dicStrategy(TXF))
             app.UI(Sub()
-                       txf.ref = 23100
+                       straTxf.ref = 23100
                        app.Form.btnSaveStrategy.PerformClick()
                        app.Form.rbTestBroker.Checked = True
-                       txf.ref = 22900
-                       txf.vol = 2
-                       app.Form.dicStrategy("MXFL6").stepR = 0.01
+                       straTxf.ref = 22900
+                       straTxf.vol = 2
+                       app.Form.dicStrategy(MXF).stepR = 0.01
                        app.Form.btnSaveStrategy.PerformClick()
                    End Sub)
             Assert.True(File.Exists(Path.Combine(MainForm.strPath, "strategy.json")))
             Assert.True(File.Exists(Path.Combine(MainForm.strPath, "strategy_test.json")))
 
-            app.Call("removeStrategy", "MXFL6")
-            Assert.True(app.Until(Function() Not app.Form.dicStrategy.ContainsKey("MXFL6")))
+            app.Call("removeStrategy", MXF)
+            Assert.True(app.Until(Function() Not app.Form.dicStrategy.ContainsKey(MXF)))
             app.UI(Sub()
-                       txf.ref = 0
-                       txf.vol = 0
+                       straTxf.ref = 0
+                       straTxf.vol = 0
                        app.Form.btnReadStrategy.PerformClick()
                    End Sub)
-            Assert.True(app.Until(Function() txf.ref = 22900 AndAlso txf.vol = 2 AndAlso app.Form.dicStrategy.ContainsKey("MXFL6")))
-            Assert.Equal(0.01, app.UI(Function() app.Form.dicStrategy("MXFL6").stepR))
+            Assert.True(app.Until(Function() straTxf.ref = 22900 AndAlso straTxf.vol = 2 AndAlso app.Form.dicStrategy.ContainsKey(MXF)))
+            Assert.Equal(0.01, app.UI(Function() app.Form.dicStrategy(MXF).stepR))
 
             app.UI(Sub()
                        app.Form.rbTestBroker.Checked = False
                        app.Form.btnReadStrategy.PerformClick()
                    End Sub)
-            Assert.True(app.Until(Function() txf.ref = 23100))
+            Assert.True(app.Until(Function() straTxf.ref = 23100))
         End Using
     End Sub
 
@@ -91,7 +91,7 @@ Public Class StrategyFileTests
             p.WaitForExit(5000)
             Console.SetOut(oldOut)
             srv.Stop()
+            Directory.Delete(strDir, True)
         End Try
-        Directory.Delete(strDir, True)
     End Sub
 End Class
