@@ -75,7 +75,7 @@ Partial Public Class MainForm
 
                     End If
 
-                    Dim quoteCts As CancellationToken = drS.ReplaceNewQuoteCts()
+                    Dim quoteCts As CancellationToken = drS.ReplaceNewQuoteCts(isBuy)
                     Dim revisionList As List(Of OrderEntry)
                     Dim revisionTasks As List(Of Task)
                     Try

@@ -7,7 +7,7 @@ Partial Public Class MainForm
 
     Shared Sub New()
         ReplyProps = GetType(Reply).GetProperties()
-        strPath = Application.StartupPath
+        strPath = AppDomain.CurrentDomain.BaseDirectory
         For Each strFolder In {"filled", "virtue", "Msg", "Downloads"}
             Directory.CreateDirectory(Path.Combine(strPath, strFolder))
         Next

@@ -338,6 +338,7 @@ Partial Public Class MainForm
                 ' unacknowledged orders are skipped.
                 If dicOrder.TryGetValue(o.OrderId, od) AndAlso od.bookId <> "" Then      ' 有回報才執行 cancel
                     lstOP.Add(CancelOrder(o.OrderId))
+                    lstActive.Remove(o)
                 End If
             End If
         Next

@@ -241,7 +241,8 @@ Partial Public Class MainForm
     Private Sub btnModifyStrategy_Click(sender As Object, e As EventArgs) Handles btnModifyStrategy.Click
         For Each cll As DataGridViewCell In dgvStrategy.SelectedCells
             ' Every selected cell gets the text, in any column.
-            cll.Value = tbxModifyStrategy.Text
+            ' Mono 的繫結格子不替字串轉型，先轉成該欄的型別
+            cll.Value = Convert.ChangeType(tbxModifyStrategy.Text, If(cll.OwningColumn.ValueType, cll.ValueType))
         Next
     End Sub
 

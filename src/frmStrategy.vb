@@ -33,21 +33,22 @@ Public Class Strategy
     Friend pauseAdvanceSell As DateTime = DateTime.MaxValue   ' 暫停提前賣
     Friend isBuying As Boolean
     Friend isSelling As Boolean
-    Private newQuoteCts As CancellationTokenSource = Nothing     ' ← 整個方法只佔一格
+    Private newQuoteCts(1) As CancellationTokenSource     ' ← 買、賣各佔一格
     Private ReadOnly ctsLock As New Object()                    ' 保護上面這格
 
     ''' <summary>
-    ''' Only one source is live at a time. Calling this cancels every token handed out earlier, and
-    ''' only the returned token stays valid.
+    ''' One source is live per side. Calling this cancels every token handed out earlier for that side,
+    ''' and only the returned token stays valid.
     ''' </summary>
-    Public Function ReplaceNewQuoteCts() As CancellationToken
+    Public Function ReplaceNewQuoteCts(isBuy As Boolean) As CancellationToken
         Dim old As CancellationTokenSource = Nothing
+        Dim i = If(isBuy, 0, 1)
         ' The source is built before the lock so the locked section is only the field swap.
         Dim fresh = New CancellationTokenSource()
 
         SyncLock ctsLock
-            If newQuoteCts IsNot Nothing Then old = newQuoteCts
-            newQuoteCts = fresh           ' ① 立即換新
+            If newQuoteCts(i) IsNot Nothing Then old = newQuoteCts(i)
+            newQuoteCts(i) = fresh           ' ① 立即換新
         End SyncLock
 
         ' Cancel and Dispose run outside the lock, so callbacks registered on the old token never
@@ -64,25 +65,25 @@ Public Class Strategy
     End Function
 
     ''' <summary>
-    ''' Leaves the field Nothing. A second call does nothing, and a later ReplaceNewQuoteCts starts
+    ''' Leaves both sides Nothing. A second call does nothing, and a later ReplaceNewQuoteCts starts
     ''' a fresh source.
     ''' </summary>
     Public Sub CancelAndDisposeQuoteCts()
-        Dim old As CancellationTokenSource = Nothing
-        SyncLock ctsLock                                ' ← 鎖在最上面
-            If newQuoteCts IsNot Nothing Then
-                old = newQuoteCts
-                newQuoteCts = Nothing
-            End If
-        End SyncLock
+        For i = 0 To 1
+            Dim old As CancellationTokenSource = Nothing
+            SyncLock ctsLock                                ' ← 鎖在最上面
+                old = newQuoteCts(i)
+                newQuoteCts(i) = Nothing
+            End SyncLock
 
-        If old IsNot Nothing Then
-            Try
-                old.Cancel()           ' 1. 立刻取消
-            Catch ex As ObjectDisposedException      ' 已被處理過就忽略
-            End Try
-            old.Dispose()                          ' 2. 釋放資源
-        End If
+            If old IsNot Nothing Then
+                Try
+                    old.Cancel()           ' 1. 立刻取消
+                Catch ex As ObjectDisposedException      ' 已被處理過就忽略
+                End Try
+                old.Dispose()                          ' 2. 釋放資源
+            End If
+        Next
     End Sub
 
     Friend WriteOnly Property priceTMF As Integer

@@ -53,6 +53,11 @@ Namespace Microsoft.Web.WebView2.WinForms
                 _source = value
                 ' "file:///" & a Unix path gives four slashes, which Mono reads as a UNC host: the host is then the first folder.
                 Dim strFile = Uri.UnescapeDataString(If(value.Host = "", "", "/" & value.Host) & value.AbsolutePath)
+                ' Like a browser, a page that cannot be read shows an error page instead of throwing.
+                If Not File.Exists(strFile) Then
+                    tbxPage.Text = $"無法開啟 {value}"
+                    Return
+                End If
                 Dim strHtml = File.ReadAllText(strFile)
                 strHtml = Regex.Replace(strHtml, "<(head|script|style)[\s\S]*?</\1>", "", RegexOptions.IgnoreCase)
                 strHtml = Regex.Replace(strHtml, "<br\s*/?>|</(p|div|li|h\d|tr)>", vbLf, RegexOptions.IgnoreCase)
