@@ -125,7 +125,7 @@ Public Class WindowTests
             Dim dgv = app.UI(Function() grids(f)(0))
             Dim expected = {"|1075|7", "|1070|6", "|1065|1", "|1060|2", "|1055|4", "5|1050|", "3|1045|", "2|1040|", "1|1035|", "4|1030|"}
             Assert.True(app.Until(Function() cells(dgv).SequenceEqual(expected)), String.Join(" / ", app.UI(Function() cells(dgv))))
-            Assert.Contains("1055", app.UI(Function() f.Controls.OfType(Of Label).First().Text))
+            Assert.True(app.Until(Function() f.Controls.OfType(Of Label).First().Text.Contains("1055")))
         End Using
     End Sub
 
