@@ -163,6 +163,17 @@ Public Class App
 End Class
 
 ''' <summary>
+''' 程式週末不啟動下單、不做定時查詢：靠開盤下單或定時步驟的測試只在平日執行
+''' </summary>
+Public Class WeekdayFactAttribute
+    Inherits FactAttribute
+
+    Sub New()
+        If {DayOfWeek.Saturday, DayOfWeek.Sunday}.Contains(Today.DayOfWeek) Then Skip = "週末不啟動下單"
+    End Sub
+End Class
+
+''' <summary>
 ''' 測試資料中各商品未到期的近月契約代碼
 ''' </summary>
 Public Module Contracts
