@@ -113,12 +113,14 @@ Public Class App
                Form.btnLogin.PerformClick()
            End Sub)
         If strId <> "" AndAlso strPw <> "" Then
-            Assert.True(Until(Function() Form.pnlControl.Enabled AndAlso Form.dgvStrategy.Rows.Count >= 3, 30000), $"登入未完成：{Form.dgvStrategy.Rows.Count} " & String.Join(" | ", Messages()) & String.Join(" | ", Errors))
+            Assert.True(Until(Function() Form.pnlControl.Enabled AndAlso
+                                  Form.dgvStrategy.Rows.Cast(Of DataGridViewRow).Any(Function(r) CType(r.DataBoundItem, Strategy).instId = TMF), 30000), $"登入未完成：{Form.dgvStrategy.Rows.Count} " & String.Join(" | ", Messages()) & String.Join(" | ", Errors))
         End If
     End Sub
 
     ''' <summary>
-    ''' 測試用資料檔：帳號照 kgi_data.txt，各商品的契約換成本月起三個月（第三個星期三到期），測試不隨日期過期
+    ''' 測試用資料檔：帳號照 kgi_data.txt，各商品的契約換成本月起三個月（第三個星期三到期），測試不隨日期過期；
+    ''' DHF 本月契約今天到期（結算日）
     ''' </summary>
     Private Shared Function testData() As String
         Dim strData = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "kgi_data.txt")
@@ -128,7 +130,7 @@ Public Class App
             For i = 0 To 2
                 Dim m = New Date(Today.Year, Today.Month, 1).AddMonths(i)
                 f(1) = $"{f(2)}{Chr(64 + m.Month)}{m.Year Mod 10}"
-                f(6) = Format(m.AddDays((10 - m.DayOfWeek) Mod 7 + 14), "yyyyMMdd")
+                f(6) = Format(If(f(2) = "DHF" AndAlso i = 0, Today, m.AddDays((10 - m.DayOfWeek) Mod 7 + 14)), "yyyyMMdd")
                 lstLine.Add(String.Join("|", f))
             Next
         Next
@@ -138,7 +140,7 @@ Public Class App
     End Function
 
     ''' <summary>
-    ''' 商品（TXF、MXF、TMF、CDF、DHF）在測試資料中未到期的近月契約代碼
+    ''' 商品（TXF、MXF、TMF、CDF）在測試資料中未到期的近月契約代碼
     ''' </summary>
     Shared Function Near(strCode As String) As String
         Dim m = New Date(Today.Year, Today.Month, 1)
@@ -181,5 +183,8 @@ Public Module Contracts
     Public ReadOnly MXF As String = App.Near("MXF")
     Public ReadOnly TMF As String = App.Near("TMF")
     Public ReadOnly CDF As String = App.Near("CDF")
-    Public ReadOnly DHF As String = App.Near("DHF")
+    ''' <summary>
+    ''' 今天結算的 DHF 契約
+    ''' </summary>
+    Public ReadOnly DHF As String = $"DHF{Chr(64 + Today.Month)}{Today.Year Mod 10}"
 End Module

@@ -19,3 +19,16 @@ Public Class KgiTests
         End Using
     End Sub
 End Class
+
+Public Class SettlementTests
+    <Fact>
+    Sub SettlementDayAddsNextMonthStrategyAndShowsBanner()
+        Using app As New App
+            app.Login()
+            app.Call("addNewStrategy", DHF, Nothing)
+            Dim strNext = app.Member(Of KGI)("kgiBroker").getProductDetailList("DHF")(1)
+            Assert.True(app.Until(Function() app.Form.dicStrategy.ContainsKey(strNext)))
+            Assert.True(app.Until(Function() app.Form.Controls.OfType(Of Panel).Any(Function(p) p.Controls.OfType(Of Label).Any(Function(l) l.Text.Contains("請注意今日為結算日")))))
+        End Using
+    End Sub
+End Class
