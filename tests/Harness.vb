@@ -113,7 +113,7 @@ Public Class App
                Form.btnLogin.PerformClick()
            End Sub)
         If strId <> "" AndAlso strPw <> "" Then
-            Assert.True(Until(Function() Form.pnlControl.Enabled AndAlso
+            Assert.True(Until(Function() Form.pnlControl.Enabled AndAlso Form.cbComm.Items.Count > 0 AndAlso
                                   Form.dgvStrategy.Rows.Cast(Of DataGridViewRow).Any(Function(r) CType(r.DataBoundItem, Strategy).instId = TMF), 30000), $"登入未完成：{Form.dgvStrategy.Rows.Count} " & String.Join(" | ", Messages()) & String.Join(" | ", Errors))
         End If
     End Sub
