@@ -81,7 +81,7 @@ Partial Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' testBroker 與 kgiBroker 的委託回報：已送出的委託更新狀態，未知的委託交給 newOrder
+    ''' testBroker 與 kgiBroker 的委託回報：成交寫入成交檔，委託狀態由 newOrder 更新（SendOrder 已存的委託沿用原單）
     ''' </summary>
     Private Sub broker_OnReply(re As Reply) Handles testBroker.OnReply, kgiBroker.OnReply
         If InvokeRequired Then
@@ -89,44 +89,7 @@ Partial Public Class MainForm
             Return
         End If
         If re.replyType = "filled" Then writeFilled(re)
-
-        Dim od As Order = Nothing
-        If Not dicOrder.TryGetValue(re.orderId, od) Then
-            newOrder(re)
-            Return
-        End If
-        If re.bookId <> "" Then od.bookId = re.bookId
-        od.changeTime = re.replyTime
-        If re.Code = "0" Then
-            Select Case re.replyType
-                Case "sent"
-                    od.status = "sent"
-                Case "live"
-                    od.status = "live"
-                    setOrderTcs(re.orderId, True)
-                Case "modified"
-                    od.price = re.price
-                    od.vol = re.vol
-                Case "canceled"
-                    od.status = "canceled"
-                    setOrderTcs(re.orderId, False)
-                    setCancelTcs(re.orderId, True)
-                Case "filled"
-                    od.avgFilled = re.price
-                    od.filled = re.vol
-                    od.status = "filled"
-                    setOrderTcs(re.orderId, True)
-                    setCancelTcs(re.orderId, False)
-                    If od.clientId.Contains("_"c) AndAlso dicStrategy.ContainsKey(re.instId) Then Filled(re)
-                Case Else
-                    addText($"非預期replyType: {re.replyType}")
-            End Select
-        Else
-            od.notes = re.errMsg
-            od.status = "failed"
-            setOrderTcs(re.orderId, False)
-            setCancelTcs(re.orderId, False)
-        End If
+        newOrder(re)
     End Sub
 
     Private Sub refreshQuoteList(q As Quote)

@@ -59,10 +59,18 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub newOrder(re As Reply)
-        Dim od As New Order() With {
+        Dim od As Order = Nothing
+        ' SendOrder 已存的委託沿用原單，只更新回報帶來的欄位
+        If dicOrder.TryGetValue(re.orderId, od) Then
+            If re.bookId <> "" Then od.bookId = re.bookId
+            od.notes = re.errMsg
+            od.changeTime = re.replyTime
+        Else
+            od = New Order() With {
             .bookId = re.bookId, .instId = re.instId, .orderId = re.orderId, .WEBID = re.WEBID, .orderType = re.orderType, .side = re.side,
             .price = re.price, .vol = re.vol, .notes = re.errMsg, .changeTime = re.replyTime
         }
+        End If
 
         If re.Code = "0" Then
             Select Case re.replyType
