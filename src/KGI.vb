@@ -8,6 +8,9 @@ Public Class KGI
     Implements IOrder
 
     Private WithEvents tcom As OrderCom
+    ' 下單主機（App.config）
+    Friend Shared ReadOnly strHost As String = If(ConfigurationManager.AppSettings("TradeHost"), "itrade.kgi.com.tw")
+    Friend Shared ReadOnly intPort As Integer = CInt(If(ConfigurationManager.AppSettings("TradePort"), "8000"))
     Public ReadOnly Property strID As String
     Public ReadOnly Property strPW As String
     Public Property strAcc As String Implements IOrder.strAcc
@@ -27,8 +30,7 @@ Public Class KGI
     Public Sub New(strID As String, strPW As String)
         _strID = strID
         _strPW = strPW
-        tcom = New OrderCom(If(ConfigurationManager.AppSettings("TradeHost"), "itrade.kgi.com.tw"),
-                            CInt(If(ConfigurationManager.AppSettings("TradePort"), "8000")))
+        tcom = New OrderCom(strHost, intPort)
     End Sub
 
     Public Function brokerStatus() As String

@@ -15,7 +15,7 @@ Partial Public Class MainForm
             ' The wait grows with each attempt: 0 ms on the first try and 5000 ms on the second.
             Await Task.Delay(bytConnectQuoterTimes * 5000)
             bytConnectQuoterTimes += 1
-            If IsInternetAvailable(If(System.Configuration.ConfigurationManager.AppSettings("TradeHost"), "itrade.kgi.com.tw"), CInt(If(System.Configuration.ConfigurationManager.AppSettings("TradePort"), "8000"))) Then
+            If IsInternetAvailable(KGI.strHost, KGI.intPort) Then
                 boolConnectingQuoter = True
                 If kgiQuoter Is Nothing Then makeKgiQuoter()
                 If kgiQuoter.quoterStatus.ToLower = "login_ready" Then
@@ -184,7 +184,7 @@ Partial Public Class MainForm
                 ' There are three attempts, waiting 0, 5 and 10 seconds.
                 Await Task.Delay(bytConnectBrokerTimes * 5000)
                 bytConnectBrokerTimes += 1
-                If IsInternetAvailable(If(System.Configuration.ConfigurationManager.AppSettings("TradeHost"), "itrade.kgi.com.tw"), CInt(If(System.Configuration.ConfigurationManager.AppSettings("TradePort"), "8000"))) Then
+                If IsInternetAvailable(KGI.strHost, KGI.intPort) Then
                     ' Missing credentials still use up an attempt, because the counter was raised
                     ' above.
                     If tbxID.Text = "" Or tbxPW.Text = "" Then

@@ -20,6 +20,9 @@ Public Class kgiQuote
     Private connectEvent As New Threading.ManualResetEvent(False)
     Private disposedValue As Boolean = False
     Private qPool As New QuotePool(500)
+    ' 報價主機（App.config）
+    Private Shared ReadOnly strHost As String = If(System.Configuration.ConfigurationManager.AppSettings("QuoteHost"), "iquote.kgi.com.tw")
+    Private Shared ReadOnly intPort As Integer = CInt(If(System.Configuration.ConfigurationManager.AppSettings("QuotePort"), "8000"))
     Private _mf As MainForm
 
     Public Sub New(strID As String, strPW As String, mf As MainForm)
@@ -30,7 +33,7 @@ Public Class kgiQuote
         ' 註冊字碼頁編碼提供者
         Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
 
-        qcom = New QuoteCom(If(System.Configuration.ConfigurationManager.AppSettings("QuoteHost"), "iquote.kgi.com.tw"), CInt(If(System.Configuration.ConfigurationManager.AppSettings("QuotePort"), "8000")), "API", "<QUOTE_TOKEN>")
+        qcom = New QuoteCom(strHost, intPort, "API", "<QUOTE_TOKEN>")
 
         AddHandler qcom.OnRcvMessage, AddressOf qcom_OnRcvMessage    ' 註冊收值事件
         AddHandler qcom.OnGetStatus, AddressOf qcom_OnGetStatus      ' 註冊主機狀態事件
@@ -204,7 +207,7 @@ Public Class kgiQuote
             tcsLogin = New TaskCompletionSource(Of Boolean)()
             connectEvent.Reset()
             Try
-                qcom.Connect(If(System.Configuration.ConfigurationManager.AppSettings("QuoteHost"), "iquote.kgi.com.tw"), CInt(If(System.Configuration.ConfigurationManager.AppSettings("QuotePort"), "8000")))
+                qcom.Connect(strHost, intPort)
             Catch ex As Exception
                 RaiseEvent OnError($"報價連線錯誤：{ex.Message}")
             End Try
