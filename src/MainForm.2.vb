@@ -152,12 +152,12 @@ Partial Public Class MainForm
                 If q.price <> q0.price Then q0.price = q.price
                 If q.tick > 0 Then q0.tick = q.tick
                 If q.open > 0 Then q0.open = q.open
-                SyncTick(q.instId)
             End If
 
             If q.high > 0 Then q0.high = q.high
             If q.low > 0 Then q0.low = q.low
             If q.tim <> "" Then q0.tim = q.tim
+            If q.isTick Then SyncTick(q.instId)
 
             If q.isBidAsk Then
                 If q.bid <> q0.bid Then q0.bid = q.bid
@@ -174,8 +174,8 @@ Partial Public Class MainForm
             End If
 
             If q.isUpDown Then
-                q0.up = q.up
-                q0.down = q.down
+                If q.up > 0 Then q0.up = q.up
+                If q.down > 0 Then q0.down = q.down
                 If q0.price = 0 Then q0.price = (q0.up + q0.down) / 2
             Else
                 ' Updates without limits get the stored limits copied in, so later users of q
@@ -396,7 +396,7 @@ Partial Public Class MainForm
             .Dock = DockStyle.Top,
             .Height = 38,
             .BackColor = Color.Goldenrod,
-            .Padding = New Padding(10, 8, 10, 8)
+            .Padding = New Padding(10, 7, 10, 7)
              }
         Dim lbl As New Label With {
             .Dock = DockStyle.Fill,

@@ -835,7 +835,7 @@ Partial Class MainForm
         Me.btnSaveStrategy.Location = New System.Drawing.Point(3, 6)
         Me.btnSaveStrategy.Margin = New System.Windows.Forms.Padding(2)
         Me.btnSaveStrategy.Name = "btnSaveStrategy"
-        Me.btnSaveStrategy.Size = New System.Drawing.Size(58, 22)
+        Me.btnSaveStrategy.Size = New System.Drawing.Size(58, 23)
         Me.btnSaveStrategy.TabIndex = 25
         Me.btnSaveStrategy.Text = "存策略"
         Me.ToolTip1.SetToolTip(Me.btnSaveStrategy, "策略儲存在「我的文件/kgiSpider/strategy.json」")
@@ -847,7 +847,7 @@ Partial Class MainForm
         Me.btnReadStrategy.Location = New System.Drawing.Point(2, 31)
         Me.btnReadStrategy.Margin = New System.Windows.Forms.Padding(2)
         Me.btnReadStrategy.Name = "btnReadStrategy"
-        Me.btnReadStrategy.Size = New System.Drawing.Size(59, 22)
+        Me.btnReadStrategy.Size = New System.Drawing.Size(59, 23)
         Me.btnReadStrategy.TabIndex = 25
         Me.btnReadStrategy.Text = "讀策略"
         Me.ToolTip1.SetToolTip(Me.btnReadStrategy, "讀取strategy.json加到策略與報價")
@@ -895,7 +895,7 @@ Partial Class MainForm
         Me.btnHandOrder.Location = New System.Drawing.Point(325, 669)
         Me.btnHandOrder.Margin = New System.Windows.Forms.Padding(2)
         Me.btnHandOrder.Name = "btnHandOrder"
-        Me.btnHandOrder.Size = New System.Drawing.Size(85, 22)
+        Me.btnHandOrder.Size = New System.Drawing.Size(85, 23)
         Me.btnHandOrder.TabIndex = 29
         Me.btnHandOrder.Text = "手動單介面"
         Me.ToolTip1.SetToolTip(Me.btnHandOrder, "顯示手動下單介面，頁籤會轉到「回報」")
@@ -932,7 +932,7 @@ Partial Class MainForm
         Me.btnClearCancel.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left), System.Windows.Forms.AnchorStyles)
         Me.btnClearCancel.Location = New System.Drawing.Point(66, 31)
         Me.btnClearCancel.Name = "btnClearCancel"
-        Me.btnClearCancel.Size = New System.Drawing.Size(59, 22)
+        Me.btnClearCancel.Size = New System.Drawing.Size(59, 23)
         Me.btnClearCancel.TabIndex = 44
         Me.btnClearCancel.Text = "清刪單"
         Me.ToolTip1.SetToolTip(Me.btnClearCancel, "將回報表中己刪的單子移除")
@@ -1060,7 +1060,7 @@ Partial Class MainForm
         Me.btnAggregate.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left), System.Windows.Forms.AnchorStyles)
         Me.btnAggregate.Location = New System.Drawing.Point(66, 81)
         Me.btnAggregate.Name = "btnAggregate"
-        Me.btnAggregate.Size = New System.Drawing.Size(59, 22)
+        Me.btnAggregate.Size = New System.Drawing.Size(59, 23)
         Me.btnAggregate.TabIndex = 44
         Me.btnAggregate.Text = "總成交"
         Me.btnAggregate.UseVisualStyleBackColor = True

@@ -119,19 +119,26 @@ Public Class App
     End Sub
 
     ''' <summary>
-    ''' 測試用資料檔：帳號照 kgi_data.txt，各商品的契約換成本月起三個月（第三個星期三到期），測試不隨日期過期；
-    ''' DHF 本月契約今天到期（結算日）
+    ''' 測試用資料檔：帳號照 kgi_data.txt，各商品的契約換成本月起三個月（第三個星期三到期）及相鄰兩月的價差，
+    ''' 測試不隨日期過期；DHF 本月契約今天到期（結算日）
     ''' </summary>
     Private Shared Function testData() As String
         Dim strData = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "kgi_data.txt")
         Dim lstLine = File.ReadAllLines(strData).Where(Function(l) Not l.StartsWith("contract|")).ToList()
         For Each strRow In File.ReadAllLines(strData).Where(Function(l) l.StartsWith("contract|")).GroupBy(Function(l) l.Split("|"c)(2)).Select(Function(g) g.First())
             Dim f = strRow.Split("|"c)
+            Dim lstRow As New List(Of String())
             For i = 0 To 2
                 Dim m = New Date(Today.Year, Today.Month, 1).AddMonths(i)
                 f(1) = $"{f(2)}{Chr(64 + m.Month)}{m.Year Mod 10}"
                 f(6) = Format(If(f(2) = "DHF" AndAlso i = 0, Today, m.AddDays((10 - m.DayOfWeek) Mod 7 + 14)), "yyyyMMdd")
                 lstLine.Add(String.Join("|", f))
+                lstRow.Add(f.ToArray())
+            Next
+            ' 價差（近月/次月），隨近月到期
+            For i = 0 To 1
+                lstRow(i)(1) &= "/" & lstRow(i + 1)(1).Substring(3)
+                lstLine.Add(String.Join("|", lstRow(i)))
             Next
         Next
         Dim strFile = Path.Combine(Path.GetTempPath(), "kgi_test_data.txt")

@@ -68,6 +68,11 @@ Public Class KgiFlowTests
             Dim row = app.UI(Function() app.Form.dgvInfo.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("instId").Value) = TMF))
             Assert.Equal(23000D, app.UI(Function() row.Cells("bid").Value))
             Assert.Equal(23001D, app.UI(Function() row.Cells("ask").Value))
+            ' 只帶一邊的漲跌停不清掉另一邊
+            app.Feed($"quote {TMF} up=25000 down=21000")
+            app.Feed($"quote {TMF} down=21500")
+            Assert.True(app.Until(Function() quoteOf(app, TMF).down = 21500))
+            Assert.Equal(25000D, quoteOf(app, TMF).up)
         End Using
     End Sub
 

@@ -29,6 +29,11 @@ Public Class SettlementTests
             Dim strNext = app.Member(Of KGI)("kgiBroker").getProductDetailList("DHF")(1)
             Assert.True(app.Until(Function() app.Form.dicStrategy.ContainsKey(strNext)))
             Assert.True(app.Until(Function() app.Form.Controls.OfType(Of Panel).Any(Function(p) p.Controls.OfType(Of Label).Any(Function(l) l.Text.Contains("請注意今日為結算日")))))
+            ' 當次月價差報價，跟著伺服器的報價行
+            Dim strSpread = $"{DHF}/{strNext.Substring(3)}"
+            Assert.True(app.Until(Function() app.UI(Function() app.Member(Of Dictionary(Of String, Quote))("dicQuote").ContainsKey(strSpread))))
+            app.Feed($"quote {strSpread} bid=-2:3 ask=1:2")
+            Assert.True(app.Until(Function() app.UI(Function() app.Member(Of Dictionary(Of String, Quote))("dicQuote")(strSpread).bid) = -2))
         End Using
     End Sub
 End Class

@@ -151,6 +151,7 @@ Namespace TradeCom
             Select Case f(0)
                 Case "PROD"
                     Dim row = ContractRow.FromFields(f)
+                    If row.Id.Contains("/"c) Then Exit Select   ' 下單端的契約清單只列單式契約，價差只供報價
                     SyncLock lstContract
                         lstContract.Add(New Contract With {.Id = row.Id, .Code = row.Code, .Name = row.Name, .Kind = row.Kind,
                                         .SubType = row.SubType, .EndDate = row.EndDate})
