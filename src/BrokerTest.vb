@@ -122,9 +122,9 @@ Public Class BrokerTest
         ' live.
         dicOrder.TryRemove(od.orderId, Nothing)
         frmMain.Invoke(Sub() RaiseEvent OnReply(rpl))
-        ' This blocks the calling thread until pauseEvent is set; it starts set, so it waits only
-        ' after a Reset.
-        If frmMain.cbOneByOne.Checked Then pauseEvent.WaitOne() : pauseEvent.Reset()
+        ' This blocks the replay thread until pauseEvent is set; it starts set, so it waits only
+        ' after a Reset. A fill on the UI thread never waits, so 下一筆 stays clickable.
+        If frmMain.cbOneByOne.Checked AndAlso frmMain.InvokeRequired Then pauseEvent.WaitOne() : pauseEvent.Reset()
     End Sub
     Private Function copyOrder2Reply(od As Order) As Reply
         Return New Reply() With {.bookId = od.bookId, .code = 0,
@@ -281,7 +281,8 @@ Public Class BrokerTest
         Else
             Using client As New HttpClient()
                 url = $"https://www.taifex.com.tw/file/taifex/Dailydownload/DailydownloadCSV/Daily_{strToday}.zip"
-                Using response = Await client.GetAsync(url)
+                ' 連不上下載主機（例外或逾時）也走下載失敗的路：該日沒有資料，區間回測繼續下一日
+                Using response = Await client.GetAsync(url).ContinueWith(Function(t) If(t.Status = TaskStatus.RanToCompletion, t.Result, New HttpResponseMessage(Net.HttpStatusCode.ServiceUnavailable)))
                     If response.IsSuccessStatusCode Then
                         zipData = Await client.GetByteArrayAsync(url)
                         Await Task.Run(Sub() File.WriteAllBytes(destinationPath, zipData))
@@ -311,7 +312,7 @@ Public Class BrokerTest
             url = $"https://www.taifex.com.tw/file/taifex/Dailydownload/OptionsDailydownloadCSV/OptionsDaily_{strToday}.zip"
             Using client As New HttpClient()
 
-                Using response = Await client.GetAsync(url)
+                Using response = Await client.GetAsync(url).ContinueWith(Function(t) If(t.Status = TaskStatus.RanToCompletion, t.Result, New HttpResponseMessage(Net.HttpStatusCode.ServiceUnavailable)))
                     If response.IsSuccessStatusCode Then
                         zipData = Await client.GetByteArrayAsync(url)
                         Await Task.Run(Sub() File.WriteAllBytes(destinationPath, zipData))

@@ -88,7 +88,41 @@ Public Class BacktestTests
             app.UI(Sub() app.Form.btnNextOne.PerformClick())
             Assert.True(app.HasMessage("期貨檔案完成"))
             Assert.Equal(2, app.UI(Function() app.Form.dicStrategy(TXF).balance))
+            ' UI 執行緒上對現有報價成交的單不停在逐筆，畫面不卡
+            Dim tsk = Task.Run(Function() app.Call("SendOrder", TXF, "buy", 23000.0, 1.0, "limit", ""))
+            Dim boolFree = tsk.Wait(5000)
+            Do Until tsk.Wait(100)
+                app.Member(Of BrokerTest)("testBroker").pauseEvent.Set()   ' 卡住時放行，測試才能結束
+            Loop
+            Assert.True(boolFree, "逐筆卡住 UI 執行緒")
+            Assert.Equal(3, app.UI(filled))
         End Using
+    End Sub
+
+    <Fact>
+    Sub RangeGoesOnPastADayWhoseFilesCannotBeDownloaded()
+        putDailyZips("084600,23010")
+        Dim datMissing = datDay.AddDays(-3)
+        Dim proxy = Net.WebRequest.DefaultWebProxy
+        ' 下載一律連不上，如沒有網路的機器
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://localhost:1")
+        Try
+            Using app As New App
+                app.Login()
+                openBacktest(app)
+                app.UI(Sub()
+                           app.Form.dtStart.Value = datMissing
+                           app.Form.dtEnd.Value = datDay
+                           app.Form.btnBackTest.PerformClick()
+                       End Sub)
+                Assert.True(app.HasMessage($"取得{datMissing:yyyy_MM_dd}期貨資料失敗"))
+                Assert.True(app.HasMessage($"取得{datMissing:yyyy_MM_dd}選擇權資料失敗"))
+                Assert.True(app.HasMessage($"{datDay:yyyy_MM_dd}期貨檔案完成"))
+                Assert.True(app.Until(Function() app.Form.btnBackTest.Enabled AndAlso Not app.Form.btnStopBackTest.Enabled))
+            End Using
+        Finally
+            Net.WebRequest.DefaultWebProxy = proxy
+        End Try
     End Sub
 
     <Fact>
