@@ -91,7 +91,10 @@ Partial Public Class MainForm
 
                         End If
 
-                        revisionList = makeCandidates(drS.instId, lstOrders, ticks_5, isBuy)
+                        ' Entries whose order was refused, cancelled, failed or cleared leave the
+                    ' ladder, so their slots are placed again.
+                    lstOrders.RemoveAll(Function(o) Not dicOrder.ContainsKey(o.OrderId) OrElse {"canceled", "failed"}.Contains(dicOrder(o.OrderId).status))
+                    revisionList = makeCandidates(drS.instId, lstOrders, ticks_5, isBuy)
                         revisionTasks = selectCandidates(revisionList, drS, goalPrice, isBuy)
                         If revisionTasks.Count > 0 Then
                             ' 同步佇列中的優先權
@@ -145,9 +148,11 @@ Partial Public Class MainForm
                 If drS.price >= drS.down AndAlso drS.down > 0 AndAlso drS.price <= drS.up AndAlso drS.priceInIndex < drS.stopDown Then
                     addText($"{drS.instId} 換算指數{drS.priceInIndex}低於自設下限{drS.stopDown}")
                     ' Cancellation runs alongside the flattening order, and active is cleared
-                    ' first so the strategy is saved as stopped.
+                    ' first so the strategy is saved as stopped. Its working orders are cancelled
+                    ' before the flattening order is sent.
                     Dim tskCancel = Task.Run(Sub() drS.CancelAndDisposeQuoteCts())
                     drS.active = False
+                    Await clearStrategyOrders(drS)
                     Await clearInventory(drS)
                     Await tskCancel
                     saveStrategy()

@@ -25,8 +25,9 @@ Partial Public Class MainForm
 
                 Dim aTask = Task.Run(AddressOf drS.Message)
                 ' Cleared before the inventory is closed, so later calls stop at the active check
-                ' and place no new orders for this strategy.
+                ' and place no new orders for this strategy; its working orders are cancelled.
                 drS.active = False
+                Await clearStrategyOrders(drS)
                 Await clearInventory(drS)
                 Await aTask
                 saveStrategy()

@@ -67,10 +67,11 @@ Partial Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' /restart 重啟後以存檔帳密重新登入
+    ''' /restart 重啟後以存檔帳密重新登入；runSpider.vbs 帶 rbTestBroker 時切換到虛擬下單
     ''' </summary>
     Private Sub MainForm_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         If args.Length > 0 AndAlso args(0) = "/restart" Then btnLogin.PerformClick()
+        If args.Contains(NameOf(rbTestBroker)) Then rbTestBroker.Checked = True
     End Sub
 
     ''' <summary>

@@ -139,51 +139,55 @@ Partial Public Class MainForm
             ' The index in bindingOrder is used as the grid row index. This holds only while the
             ' grid rows stay in bindingOrder's order. The range check skips orders with no row.
             Dim v As Integer = bindingOrder.IndexOf(od)
-            If v >= 0 AndAlso v < dgvOrder.Rows.Count Then
-                Dim rw As DataGridViewRow = dgvOrder.Rows(v)
-                ' Resets the font each time so the bold italic set for "failed" does not stay on a
-                ' row that changes state. Colours are not reset, so "live" and unknown statuses
-                ' keep whatever colours the row had.
-                rw.DefaultCellStyle.Font = dgvOrder.DefaultCellStyle.Font
-                Select Case od.status
-                    Case "filled"
-                        Dim str As Strategy = Nothing
-                        dicStrategy.TryGetValue(od.instId, str)
-                        ' If no strategy matches instId, a filled row keeps its previous colours.
-                        If str IsNot Nothing Then
-                            If od.side = "buy" Then
-                                ' A buy filled exactly at the strategy's up price gets the dark
-                                ' style; any other buy fill gets light blue. Sells do the same
-                                ' against down.
-                                If od.price = str.up Then
-                                    rw.DefaultCellStyle.BackColor = Color.DarkBlue
-                                    rw.DefaultCellStyle.ForeColor = Color.White
-                                Else
-                                    rw.DefaultCellStyle.BackColor = Color.LightBlue
-                                End If
+            If v >= 0 AndAlso v < dgvOrder.Rows.Count Then dgvOrder.InvalidateRow(v)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' A row's colours come from its bound order each time it is drawn, so they follow the order
+    ''' when newer orders are inserted above it or rows are removed. Statuses without colours keep
+    ''' the grid's own.
+    ''' </summary>
+    Private Sub dgvOrder_CellFormatting(sender As Object, e As DataGridViewCellFormattingEventArgs) Handles dgvOrder.CellFormatting
+        Dim od = TryCast(dgvOrder.Rows(e.RowIndex).DataBoundItem, Order)
+        If od IsNot Nothing Then
+            Select Case od.status
+                Case "filled"
+                    Dim str As Strategy = Nothing
+                    dicStrategy.TryGetValue(od.instId, str)
+                    ' If no strategy matches instId, a filled row keeps the grid's colours.
+                    If str IsNot Nothing Then
+                        If od.side = "buy" Then
+                            ' A buy filled exactly at the strategy's up price gets the dark
+                            ' style; any other buy fill gets light blue. Sells do the same
+                            ' against down.
+                            If od.price = str.up Then
+                                e.CellStyle.BackColor = Color.DarkBlue
+                                e.CellStyle.ForeColor = Color.White
                             Else
-                                If od.price = str.down Then
-                                    rw.DefaultCellStyle.BackColor = Color.DarkRed
-                                    rw.DefaultCellStyle.ForeColor = Color.White
-                                Else
-                                    rw.DefaultCellStyle.BackColor = Color.LightCoral
-                                End If
+                                e.CellStyle.BackColor = Color.LightBlue
+                            End If
+                        Else
+                            If od.price = str.down Then
+                                e.CellStyle.BackColor = Color.DarkRed
+                                e.CellStyle.ForeColor = Color.White
+                            Else
+                                e.CellStyle.BackColor = Color.LightCoral
                             End If
                         End If
-                    Case "canceled"
-                        rw.DefaultCellStyle.BackColor = Color.LightGray
-                        rw.DefaultCellStyle.ForeColor = Color.DarkGray
-                    Case "failed"
-                        rw.DefaultCellStyle.BackColor = Color.Black
-                        rw.DefaultCellStyle.ForeColor = Color.Yellow
-                        rw.DefaultCellStyle.Font = New Font(dgvOrder.DefaultCellStyle.Font, FontStyle.Bold Or FontStyle.Italic)
-                    Case "live"
+                    End If
+                Case "canceled"
+                    e.CellStyle.BackColor = Color.LightGray
+                    e.CellStyle.ForeColor = Color.DarkGray
+                Case "failed"
+                    e.CellStyle.BackColor = Color.Black
+                    e.CellStyle.ForeColor = Color.Yellow
+                    e.CellStyle.Font = New Font(dgvOrder.DefaultCellStyle.Font, FontStyle.Bold Or FontStyle.Italic)
+                Case "live"
 
-                    Case Else
+                Case Else
 
-                End Select
-                dgvOrder.InvalidateRow(v)
-            End If
+            End Select
         End If
     End Sub
 

@@ -157,20 +157,28 @@ Partial Public Class MainForm
         dicInstIdSemaphores.Clear()
         For Each stra In dicStrategy.Values
             If cbStartWork.Checked AndAlso stra.active Then
-                ' One retry if the first session request returns False.
+                ' The stored state is forgotten, so an already open session is handled as it opens
+                ' (kgiQuoter_OnSession starts the strategy). One retry if the first request returns False.
+                dicSession(stra.instId) = ""
                 If Not Await kgiQuoter.getSession(stra.instId) Then Await kgiQuoter.getSession(stra.instId)
                 Me.TabControl1.SelectedTab = Me.TabPage3
             Else
-                ' Inactive strategies lose all orders, and both price lists are resynced after
-                ' clearing.
-                Await CancelAll(stra.instId)
-                stra.lstBuyOrders.Clear()
-                SyncPriceId(stra, True)
-                stra.lstSellOrders.Clear()
-                SyncPriceId(stra, False)
+                Await clearStrategyOrders(stra)
             End If
         Next
     End Sub
+
+    ''' <summary>
+    ''' Stopped or inactive strategies lose all orders, and both price lists are resynced after
+    ''' clearing.
+    ''' </summary>
+    Private Async Function clearStrategyOrders(stra As Strategy) As Task
+        Await CancelAll(stra.instId)
+        stra.lstBuyOrders.Clear()
+        SyncPriceId(stra, True)
+        stra.lstSellOrders.Clear()
+        SyncPriceId(stra, False)
+    End Function
 
     Private Async Sub cbInstId_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cbInstId.SelectedIndexChanged
         Dim strSelectInstId As String = cbInstId.Text

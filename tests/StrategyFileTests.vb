@@ -78,7 +78,7 @@ Public Class StrategyFileTests
         Dim sw As New StringWriter
         Dim oldOut = Console.Out
         Console.SetOut(TextWriter.Synchronized(sw))
-        Dim p = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(strDir, "凱基蛛網.exe")}"" /restart ""盤中斷線""") With {
+        Dim p = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(strDir, "凱基蛛網.exe")}"" /restart runSpider rbTestBroker") With {
                               .UseShellExecute = False, .WorkingDirectory = strDir})
         Try
             Dim sWatch = Stopwatch.StartNew()
@@ -86,6 +86,13 @@ Public Class StrategyFileTests
                 Thread.Sleep(100)
             End While
             Assert.Contains("R123456789 登入", sw.ToString())
+            ' runSpider.vbs 帶的 rbTestBroker：選虛擬下單，並照它重寫 runSpider.vbs
+            Dim strVbs = Path.Combine(strDir, "runSpider.vbs")
+            Dim written = Function() File.Exists(strVbs) AndAlso File.ReadAllText(strVbs).Contains("/restart runSpider rbTestBroker")
+            While Not written() AndAlso sWatch.ElapsedMilliseconds < 30000
+                Thread.Sleep(100)
+            End While
+            Assert.True(written())
         Finally
             p.Kill()
             p.WaitForExit(5000)

@@ -21,6 +21,20 @@ Public Class VirtualBrokerTests
                           Select(Function(o) o.price).OrderByDescending(Function(p) p).ToArray())
     End Function
 
+    ''' <summary>
+    ''' 委託列畫出來的背景色（格式化時所給）
+    ''' </summary>
+    Private Shared Function shownBackColor(app As App, od As Order) As Color
+        Return app.UI(Function()
+                          Dim c = Color.Empty
+                          Dim h As DataGridViewCellFormattingEventHandler = Sub(s, e) c = e.CellStyle.BackColor
+                          AddHandler app.Form.dgvOrder.CellFormatting, h
+                          Dim v = app.Form.dgvOrder.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.DataBoundItem Is od).Cells(0).FormattedValue
+                          RemoveHandler app.Form.dgvOrder.CellFormatting, h
+                          Return c
+                      End Function)
+    End Function
+
     Private Shared Sub useTestBroker(app As App)
         app.Login()
         app.UI(Sub() app.Form.rbTestBroker.PerformClick())
@@ -66,7 +80,25 @@ Public Class VirtualBrokerTests
             Assert.True(app.Until(Function() working(app, "buy").SequenceEqual({1035D, 1030D, 1025D})), String.Join(",", working(app, "buy")))
             Assert.Equal({1035D, 1030D, 1025D}, app.UI(Function() app.Form.dicStrategy(CDF).lstBuyOrders.Select(Function(o) o.Price).OrderByDescending(Function(p) p).ToArray()))
             Assert.Equal({1075D, 1070D, 1065D}, working(app, "sell"))
+            ' 盤中取消再勾開始運作：不等 TMF 變動就重掛委託線
+            app.UI(Sub() app.Form.cbStartWork.Checked = False)
+            Assert.True(app.Until(Function() working(app, "buy").Length = 0 AndAlso working(app, "sell").Length = 0))
+            app.UI(Sub() app.Form.cbStartWork.Checked = True)
+            Assert.True(app.Until(Function() working(app, "buy").Length = 3 AndAlso working(app, "sell").Length = 3), String.Join(" | ", app.Messages()))
             Assert.Empty(App.Errors)
+        End Using
+    End Sub
+
+    <WeekdayFact>
+    Sub LowerStopLevelCancelsTheLadderAndStopsTheStrategy()
+        Using app As New App
+            startLadder(app)
+            app.UI(Sub() app.Form.dicStrategy(CDF).stopDown = 1000000)
+            app.Feed($"quote {TMF} bid=23001:5 ask=23002:4")
+            Assert.True(app.HasMessage("低於自設下限"))
+            Assert.True(app.Until(Function() working(app, "buy").Length = 0 AndAlso working(app, "sell").Length = 0))
+            Assert.False(app.UI(Function() app.Form.dicStrategy(CDF).active))
+            Assert.Empty(app.UI(Function() app.Form.dicStrategy(CDF).lstBuyOrders))
         End Using
     End Sub
 
@@ -80,7 +112,11 @@ Public Class VirtualBrokerTests
             app.Feed($"quote {CDF} ask=1035:1")
             Assert.True(app.Until(Function() od.status = "filled"))
             Assert.Equal(1, app.UI(Function() app.Form.dicStrategy(CDF).balance))
-            Assert.Equal(Color.LightBlue, app.UI(Function() app.Form.dgvOrder.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.DataBoundItem Is od).DefaultCellStyle.BackColor))
+            ' 之後的新單插在最上面，顏色仍跟著各自的委託
+            Assert.True(CBool(app.Call("SendOrder", CDF, "sell", 1100.0, 1.0, "limit", "")))
+            Dim odNew = app.UI(Function() orders(app).Values.Single(Function(o) o.price = 1100D))
+            Assert.Equal(Color.LightBlue, shownBackColor(app, od))
+            Assert.NotEqual(Color.LightBlue, shownBackColor(app, odNew))
             Assert.Single(File.ReadAllLines(strCsv).Skip(nLines), Function(l) l.Contains($",filled,{od.orderId},") AndAlso l.Contains($",{CDF},buy,1035,1,"))
             Assert.Equal({1030D, 1025D}, working(app, "buy"))
         End Using
@@ -97,6 +133,9 @@ Public Class VirtualBrokerTests
             app.UI(Sub() app.Form.btnClearCancel.PerformClick())
             Assert.Equal(0, app.UI(Function() orders(app).Count))
             Assert.Equal(0, app.UI(Function() app.Form.dgvOrder.Rows.Count))
+            ' 刪掉、清掉的委託離開委託線，TMF 一動就補掛
+            app.Feed($"quote {TMF} bid=23001:5 ask=23002:4")
+            Assert.True(app.Until(Function() working(app, "buy").Length = 3 AndAlso working(app, "sell").Length = 3), String.Join(" | ", app.Messages()))
 
             Dim strMsg = Path.Combine(MainForm.strPath, "Msg")
             Dim lstOld = Directory.GetFiles(strMsg, "msg*.txt")
