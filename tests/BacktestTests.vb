@@ -103,9 +103,9 @@ Public Class BacktestTests
     Sub RangeGoesOnPastADayWhoseFilesCannotBeDownloaded()
         putDailyZips("084600,23010")
         Dim datMissing = datDay.AddDays(-3)
-        Dim proxy = Net.WebRequest.DefaultWebProxy
-        ' 下載一律連不上，如沒有網路的機器
-        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://localhost:1")
+        Dim strProxy = Environment.GetEnvironmentVariable("https_proxy")
+        ' 下載一律連不上，如沒有網路的機器（Mono 的 HttpClient 照 https_proxy 走代理）
+        Environment.SetEnvironmentVariable("https_proxy", "http://localhost:1")
         Try
             Using app As New App
                 app.Login()
@@ -121,7 +121,7 @@ Public Class BacktestTests
                 Assert.True(app.Until(Function() app.Form.btnBackTest.Enabled AndAlso Not app.Form.btnStopBackTest.Enabled))
             End Using
         Finally
-            Net.WebRequest.DefaultWebProxy = proxy
+            Environment.SetEnvironmentVariable("https_proxy", strProxy)
         End Try
     End Sub
 
