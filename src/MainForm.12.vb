@@ -92,9 +92,9 @@ Partial Public Class MainForm
                         End If
 
                         ' Entries whose order was refused, cancelled, failed or cleared leave the
-                    ' ladder, so their slots are placed again.
-                    lstOrders.RemoveAll(Function(o) Not dicOrder.ContainsKey(o.OrderId) OrElse {"canceled", "failed"}.Contains(dicOrder(o.OrderId).status))
-                    revisionList = makeCandidates(drS.instId, lstOrders, ticks_5, isBuy)
+                        ' ladder, so their slots are placed again.
+                        lstOrders.RemoveAll(Function(o) Not dicOrder.ContainsKey(o.OrderId) OrElse {"canceled", "failed"}.Contains(dicOrder(o.OrderId).status))
+                        revisionList = makeCandidates(drS.instId, lstOrders, ticks_5, isBuy)
                         revisionTasks = selectCandidates(revisionList, drS, goalPrice, isBuy)
                         If revisionTasks.Count > 0 Then
                             ' 同步佇列中的優先權

@@ -182,7 +182,9 @@ Partial Public Class MainForm
                 Case "failed"
                     e.CellStyle.BackColor = Color.Black
                     e.CellStyle.ForeColor = Color.Yellow
-                    e.CellStyle.Font = New Font(dgvOrder.DefaultCellStyle.Font, FontStyle.Bold Or FontStyle.Italic)
+                    ' One font for every failed cell: formatting runs for each cell at each paint.
+                    Static fntFailed As New Font(dgvOrder.DefaultCellStyle.Font, FontStyle.Bold Or FontStyle.Italic)
+                    e.CellStyle.Font = fntFailed
                 Case "live"
 
                 Case Else
