@@ -158,9 +158,12 @@ Partial Public Class MainForm
         For Each stra In dicStrategy.Values
             If cbStartWork.Checked AndAlso stra.active Then
                 ' The stored state is forgotten, so an already open session is handled as it opens
-                ' (kgiQuoter_OnSession starts the strategy). One retry if the first request returns False.
+                ' (kgiQuoter_OnSession starts the strategy). One retry if the first request returns False;
+                ' when neither is answered (test mode is logged out), the stored state is kept.
+                Dim strSession As String = Nothing
+                dicSession.TryGetValue(stra.instId, strSession)
                 dicSession(stra.instId) = ""
-                If Not Await kgiQuoter.getSession(stra.instId) Then Await kgiQuoter.getSession(stra.instId)
+                If Not Await kgiQuoter.getSession(stra.instId) AndAlso Not Await kgiQuoter.getSession(stra.instId) Then dicSession(stra.instId) = strSession
                 Me.TabControl1.SelectedTab = Me.TabPage3
             Else
                 Await clearStrategyOrders(stra)

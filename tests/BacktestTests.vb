@@ -129,6 +129,11 @@ Public Class BacktestTests
     Sub TestModeTypedTmfQuoteReachesQuoteHandler()
         Using app As New App
             app.Login()
+            ' 登入時已開盤的 CDF 策略：測試模式登出後，開始運作仍照存下的盤況，由打入的 TMF 報價掛委託線
+            app.Call("addNewStrategy", CDF, Nothing)
+            app.Feed($"quote {CDF} bid=1040:5,1035:5 ask=1055:5,1060:5 last=1045")
+            app.Feed("session * 2 0")
+            Assert.True(app.HasMessage($"{CDF}日盤已開盤"))
             app.UI(Sub()
                        app.Form.TabControl1.SelectedTab = app.Form.TabPage2
                        app.Form.Button1.Visible = True
@@ -136,7 +141,15 @@ Public Class BacktestTests
                        app.Form.cbxTestMode.Checked = True
                    End Sub)
             Assert.True(app.Until(Function() app.Form.btnLogin.Text = "登入" AndAlso app.Form.nudTMF.Enabled))
+            Assert.True(app.HasMessage("修改runSpider.vbs啟動後切換到虛擬下單"))
             app.UI(Sub()
+                       Dim drS = app.Form.dicStrategy(CDF)
+                       drS.ref = 9.13D : drS.stepR = 0.001 : drS.vol = 1 : drS.orderN = 2 : drS.minGap = 1 : drS.active = True
+                       app.Form.cbStartWork.Checked = True
+                   End Sub)
+            Assert.True(app.Until(Function() app.Form.TabControl1.SelectedTab Is app.Form.TabPage3))
+            app.UI(Sub()
+                       app.Form.TabControl1.SelectedTab = app.Form.TabPage2
                        app.Form.tbxTMF.Text = $"{TMF},22990,22992,22991,25300,20700"
                        app.Form.btnQuoteTMF.PerformClick()
                    End Sub)
@@ -144,6 +157,9 @@ Public Class BacktestTests
             Assert.True(app.Until(Function() q.bid = 22990D AndAlso q.ask = 22992D AndAlso q.price = 22991D), $"{q.bid} {q.ask} {q.price}")
             Assert.Equal(22991D, app.UI(Function() app.Form.dicStrategy(TMF).price))
             Assert.Equal(22990D, app.UI(Function() app.Form.dgvInfo.Rows.Cast(Of DataGridViewRow).First(Function(r) r.DataBoundItem Is q).Cells("bid").Value))
+            Dim working = Function(strSide As String) app.UI(Function() app.Member(Of Concurrent.ConcurrentDictionary(Of String, Order))("dicOrder").Values.
+                Where(Function(o) o.instId = CDF AndAlso o.side = strSide AndAlso o.boolAsync).Count())
+            Assert.True(app.Until(Function() working("buy") = 2 AndAlso working("sell") = 2), String.Join(" | ", app.Messages()))
         End Using
     End Sub
 
