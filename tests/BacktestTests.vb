@@ -157,9 +157,7 @@ Public Class BacktestTests
             Assert.True(app.Until(Function() q.bid = 22990D AndAlso q.ask = 22992D AndAlso q.price = 22991D), $"{q.bid} {q.ask} {q.price}")
             Assert.Equal(22991D, app.UI(Function() app.Form.dicStrategy(TMF).price))
             Assert.Equal(22990D, app.UI(Function() app.Form.dgvInfo.Rows.Cast(Of DataGridViewRow).First(Function(r) r.DataBoundItem Is q).Cells("bid").Value))
-            Dim working = Function(strSide As String) app.UI(Function() app.Member(Of Concurrent.ConcurrentDictionary(Of String, Order))("dicOrder").Values.
-                Where(Function(o) o.instId = CDF AndAlso o.side = strSide AndAlso o.boolAsync).Count())
-            Assert.True(app.Until(Function() working("buy") = 2 AndAlso working("sell") = 2), String.Join(" | ", app.Messages()))
+            Assert.True(app.Until(Function() VirtualBrokerTests.working(app, "buy").Length = 2 AndAlso VirtualBrokerTests.working(app, "sell").Length = 2), String.Join(" | ", app.Messages()))
         End Using
     End Sub
 
