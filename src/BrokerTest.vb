@@ -100,6 +100,8 @@ Public Class BrokerTest
 
     Public Function placeOrderWithQuote(strOrderId As String, od As Order, q0 As Quote) As String
         PlaceOrder(strOrderId, od)
+        ' PlaceOrder 已照存的報價成交時，委託已離開 dicOrder，不再成交第二次
+        If Not dicOrder.ContainsKey(strOrderId) Then Return strOrderId
         Dim condBuy As Boolean = od.side = "buy" AndAlso q0.ask > 0 AndAlso od.price >= q0.ask
         Dim condSell As Boolean = od.side = "sell" AndAlso q0.bid > 0 AndAlso od.price <= q0.bid
 

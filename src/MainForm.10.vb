@@ -50,7 +50,7 @@ lblTimer_Text:
         boolTrading = Not (datLast >= #5:00:06 AM# AndAlso datLast <= #3:00:03 PM#) OrElse datLast > #8:45:03 AM# AndAlso datLast < #1:45:06 PM#
         '
         If Second(datLast) = bytSecond Then
-            If rbKgiBroker.Checked Then
+            If rbKgiBroker.Checked AndAlso kgiBroker IsNot Nothing Then
                 kgiBroker.QueryBalance(kgiBroker.strAcc)
                 kgiBroker.QueryEquity()
             End If

@@ -181,12 +181,13 @@ Partial Public Class MainForm
                 ElseIf drS.isBuying Then
                 Else
                     ' 小於上軌；可買入
+                    drS.isBuying = True
                     Try
                         Await RenewStrategyOrders(drS, True, TMFbid, ticks_5)
                     Catch ex As Exception
+                        addText($"RenewStrategyOrders: {drS.instId} {ex.Message}")
                     Finally
-                        ' Reset even when the renewal throws, because the exception is swallowed
-                        ' here.
+                        ' Reset even when the renewal throws; the exception is only logged here.
                         drS.isBuying = False
                     End Try
                 End If

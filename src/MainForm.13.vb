@@ -53,12 +53,13 @@ Partial Public Class MainForm
                 Else
 
                     If drS.isSelling = False Then
-
+                        drS.isSelling = True
 
                         Try
                             Await RenewStrategyOrders(drS, False, TMFask, ticks_5)
 
                         Catch ex As Exception
+                            addText($"RenewStrategyOrders: {drS.instId} {ex.Message}")
                         Finally
                             ' Reset in Finally so a throw cannot leave the strategy marked as
                             ' selling.

@@ -1,6 +1,7 @@
 Imports System.Collections.Concurrent
 Imports System.ComponentModel
 Imports System.IO
+Imports System.Security.Cryptography
 
 Partial Public Class MainForm
     Inherits Form
@@ -59,7 +60,12 @@ Partial Public Class MainForm
             Dim lines = File.ReadAllLines(strIdPw)
             If lines.Length >= 2 Then
                 tbxID.Text = lines(0)
-                tbxPW.Text = lines(1)
+                Try
+                    tbxPW.Text = System.Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(lines(1)), Nothing, DataProtectionScope.CurrentUser))
+                Catch
+                    ' 舊版存的明碼照讀，下次存帳密時改存加密
+                    tbxPW.Text = lines(1)
+                End Try
             End If
         End If
 

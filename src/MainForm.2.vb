@@ -54,6 +54,7 @@ Partial Public Class MainForm
                     writer.WriteLine(strReply)
                 End Using
             Catch ex2 As Exception
+                addText($"寫出成交檔失敗{ex2.Message}")
             End Try
         End Try
     End Sub

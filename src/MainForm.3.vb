@@ -21,7 +21,7 @@ Partial Public Class MainForm
         ' Buys round down to the tick and sells round up, so neither side is priced past the
         ' caller's price. With tick 0.5 and price 100.3, a buy goes at 100 and a sell at 100.5,
         ' since Int(-200.6) is -201.
-        Dim orderPrice As Decimal = If(side = "buy", Int(price / tick) * tick, -Int(-price / tick) * tick)
+        Dim orderPrice As Decimal = If(side = "buy", Int(CDec(price) / tick) * tick, -Int(-CDec(price) / tick) * tick)
         Dim intVol As Integer = Int(vol)
         If cbStartWork.Checked = False Then
             addText("未開始運作")
@@ -49,12 +49,12 @@ Partial Public Class MainForm
             .clientId = clientId,
             .changeTime = Format(Now, "HH:mm:ss")
         }
-        ' Over 9000 entries, 5000 keys are dropped in the dictionary's enumeration order, which
-        ' ConcurrentDictionary does not tie to insertion order.
+        ' Over 9000 entries, up to 5000 finished orders are dropped in the dictionary's enumeration
+        ' order; working orders stay, so their fills and cancels are still tracked.
         If Not dicOrder.ContainsKey(order.orderId) Then
             If dicOrder.Count > 9000 Then
                 Dim od As Order = Nothing
-                For Each strID In dicOrder.Keys.Take(5000).ToArray
+                For Each strID In dicOrder.Where(Function(kv) Not kv.Value.boolAsync).Select(Function(kv) kv.Key).Take(5000).ToArray
                     dicOrder.TryRemove(strID, od)
                     bindingOrder.Remove(od)
                 Next
@@ -111,7 +111,7 @@ Partial Public Class MainForm
                 tick = 0.25
             Case "SXF", "TGF", "BRF"
                 tick = 0.5
-            Case "GD"
+            Case "GDF"
                 tick = 0.1
             Case "TXO", "TX1", "TX2", "TX3", "TX4", "TX5"
                 ' The tick is the index of how many thresholds are at or below the price. Price 60

@@ -2,6 +2,7 @@ Imports System.Collections.Concurrent
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.IO
+Imports System.Security.Cryptography
 
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
@@ -71,13 +72,13 @@ Partial Public Class MainForm
 
     Private Sub rbKgiQuoter_CheckedChanged(sender As Object, e As EventArgs) Handles rbKgiQuoter.CheckedChanged
         If rbKgiQuoter.Checked Then
+            grbBroker.Enabled = True
             ' Until makeKgiQuoter has run, the current quoter is kept. makeKgiQuoter assigns it
             ' later if this option is still checked.
             If kgiQuoter Is Nothing Then
                 Return
             End If
             quoter = kgiQuoter
-            grbBroker.Enabled = True
         End If
     End Sub
 
@@ -126,7 +127,8 @@ Partial Public Class MainForm
         Try
             Using sw As New StreamWriter(System.IO.Path.Combine(strPath, "idpw.txt"), False)
                 sw.WriteLine(tbxID.Text)
-                sw.WriteLine(tbxPW.Text)
+                ' 密碼以目前使用者的 DPAPI 加密後存成 Base64，不存明碼
+                sw.WriteLine(Convert.ToBase64String(ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(tbxPW.Text), Nothing, DataProtectionScope.CurrentUser)))
             End Using
         Catch ex As Exception
             addText($"寫出帳密失敗{ex.Message}")

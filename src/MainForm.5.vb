@@ -126,7 +126,7 @@ shellApp.ShellExecute ""凱基蛛網.exe"", ""/restart runSpider {brokerFlag}"",
                     If firstTask Is delayTask Then addText($"{strInstId}訂單回報超時")
                 End If
             Catch ex As Exception
-
+                addText($"startStrategy: {strInstId} {ex.Message}")
             Finally
                 semaphore.Release()
             End Try

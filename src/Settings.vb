@@ -47,6 +47,10 @@ Public Class Settings
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click
+        If Not IsNumeric(tbxRef.Text) Then
+            MessageBox.Show("參考價須為數字", "錯誤", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
+        End If
         drS.active = cbActive.Checked
         drS.ref = tbxRef.Text
         ' Converts the percent back to a fraction, e.g. 0.5 becomes 0.005.

@@ -143,10 +143,11 @@ Public Class kgiQuote
                 RaiseEvent OnStatus("login_failed")
 
             Case COM_STATUS.CS_LOGOUT
+                If tcsLogout IsNot Nothing Then tcsLogout.TrySetResult(True)
             Case COM_STATUS.CS_CONNECT_ERROR
                 RaiseEvent OnError($"報價斷線: {Text.Encoding.UTF8.GetString(msg)}")
 
-                If tcsLogout IsNot Nothing Then tcsLogout.SetResult(True)
+                If tcsLogout IsNot Nothing Then tcsLogout.TrySetResult(True)
 
             Case COM_STATUS.CS_TEST_MODE
             Case COM_STATUS.CS_RECOVERY_DATA
@@ -168,8 +169,10 @@ Public Class kgiQuote
             qcom.RetriveClosePrice()
         End If
 
-        Dim finished = Await Task.WhenAny(Task.Delay(65000), tcsQueryClosePrice.Task)
-        If finished IsNot tcsQueryClosePrice.Task Then
+        ' 重疊的查詢各自等同一個 tcs；先結束者清掉欄位後，後者仍用自己取得的這份
+        Dim tcs = tcsQueryClosePrice
+        Dim finished = Await Task.WhenAny(Task.Delay(65000), tcs.Task)
+        If finished IsNot tcs.Task Then
             RaiseEvent OnError("QueryClosePrice timeout")
         End If
         tcsQueryClosePrice = Nothing
@@ -461,7 +464,7 @@ Public Class kgiQuote
                                 If .BUY_DEPTH(i).QUANTITY > 0 AndAlso .BUY_DEPTH(i).QUANTITY < 1000000 Then
                                     q.bid5.Item(.BUY_DEPTH(i).PRICE) = .BUY_DEPTH(i).QUANTITY
                                 End If
-                                If .SELL_DEPTH(i).QUANTITY > 0 AndAlso .SELL_DEPTH(i).QUANTITY < 100000 Then
+                                If .SELL_DEPTH(i).QUANTITY > 0 AndAlso .SELL_DEPTH(i).QUANTITY < 1000000 Then
                                     q.ask5.Item(.SELL_DEPTH(i).PRICE) = .SELL_DEPTH(i).QUANTITY
                                 End If
                             Next
@@ -527,9 +530,11 @@ Public Class kgiQuote
                     RaiseEvent OnSession(.Symbol, .Status, .Session)
 
                     Dim tcs As TaskCompletionSource(Of Boolean) = Nothing
-                    If tcsSession.TryGetValue(.Symbol, tcs) AndAlso tcs IsNot Nothing Then
-                        tcs.TrySetResult(True)
-                    End If
+                    SyncLock tcsSession
+                        If tcsSession.TryGetValue(.Symbol, tcs) AndAlso tcs IsNot Nothing Then
+                            tcs.TrySetResult(True)
+                        End If
+                    End SyncLock
 
                 End With
 

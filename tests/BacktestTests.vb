@@ -96,6 +96,8 @@ Public Class BacktestTests
             Loop
             Assert.True(boolFree, "逐筆卡住 UI 執行緒")
             Assert.Equal(3, app.UI(filled))
+            ' 下單時已穿價的單只成交一次
+            Assert.Equal(3, app.UI(Function() app.Form.dicStrategy(TXF).balance))
         End Using
     End Sub
 

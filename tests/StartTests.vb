@@ -25,6 +25,8 @@ Public Class StartTests
                        app.Form.btnSaveIdPw.PerformClick()
                    End Sub)
         End Using
+        ' 密碼不以明碼寫進檔案
+        Assert.DoesNotContain("pw1", File.ReadAllLines(Path.Combine(MainForm.strPath, "idpw.txt")))
         Using app As New App
             Assert.Equal("A123456789", app.UI(Function() app.Form.tbxID.Text))
             Assert.Equal("pw1", app.UI(Function() app.Form.tbxPW.Text))

@@ -49,6 +49,9 @@ Public Class StrategyFileTests
                        app.Form.btnReadStrategy.PerformClick()
                    End Sub)
             Assert.True(app.Until(Function() straTxf.ref = 22900 AndAlso straTxf.vol = 2 AndAlso app.Form.dicStrategy.ContainsKey(MXF)))
+            ' 讀策略查收盤價：兩次查詢重疊時都正常結束
+            Dim kq = app.Member(Of kgiQuote)("kgiQuoter")
+            Assert.True(Task.WhenAll(app.UI(Function() {kq.QueryClosePrice(), kq.QueryClosePrice()})).Wait(30000))
             Assert.Equal(0.01, app.UI(Function() app.Form.dicStrategy(MXF).stepR))
 
             app.UI(Sub()

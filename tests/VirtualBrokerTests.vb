@@ -115,6 +115,10 @@ Public Class VirtualBrokerTests
             ' 之後的新單插在最上面，顏色仍跟著各自的委託
             Assert.True(CBool(app.Call("SendOrder", CDF, "sell", 1100.0, 1.0, "limit", "")))
             Dim odNew = app.UI(Function() orders(app).Values.Single(Function(o) o.price = 1100D))
+            ' 委託價照商品的 tick 取整：黃金期貨 tick 0.1，2000.1 不因浮點誤差少一檔
+            Dim strGdf = "GDF" & CDF.Substring(3)
+            Assert.True(CBool(app.Call("SendOrder", strGdf, "buy", 2000.1, 1.0, "limit", "")))
+            Assert.Equal(2000.1D, app.UI(Function() orders(app).Values.Single(Function(o) o.instId = strGdf).price))
             Assert.Equal(Color.LightBlue, shownBackColor(app, od))
             Assert.NotEqual(Color.LightBlue, shownBackColor(app, odNew))
             Assert.Single(File.ReadAllLines(strCsv).Skip(nLines), Function(l) l.Contains($",filled,{od.orderId},") AndAlso l.Contains($",{CDF},buy,1035,1,"))
@@ -136,6 +140,16 @@ Public Class VirtualBrokerTests
             ' 刪掉、清掉的委託離開委託線，TMF 一動就補掛
             app.Feed($"quote {TMF} bid=23001:5 ask=23002:4")
             Assert.True(app.Until(Function() working(app, "buy").Length = 3 AndAlso working(app, "sell").Length = 3), String.Join(" | ", app.Messages()))
+            ' 委託超過 9000 筆時只刪已結束的委託，作用中的委託線照樣追蹤
+            app.UI(Sub()
+                       For i = 1 To 9000
+                           orders(app).TryAdd($"old{i}", New Order With {.orderId = $"old{i}", .status = "filled"})
+                       Next
+                   End Sub)
+            Assert.True(CBool(app.Call("SendOrder", CDF, "sell", 1100.0, 1.0, "limit", "")))
+            Assert.True(app.HasMessage("委託單資料大於9000筆"))
+            Assert.Equal(3, working(app, "buy").Length)
+            Assert.Equal(4, working(app, "sell").Length)
 
             Dim strMsg = Path.Combine(MainForm.strPath, "Msg")
             Dim lstOld = Directory.GetFiles(strMsg, "msg*.txt")

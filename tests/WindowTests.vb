@@ -68,7 +68,21 @@ Public Class WindowTests
 
             clickCell(app, app.Form.dgvStrategy, "OnCellContentClick", "Details", drS)
             Dim fSet = openForm(Of Settings)(app)
+            ' 參考價不是數字：提示錯誤，設定視窗留著
+            Dim strRef = app.UI(Function() fSet.tbxRef.Text)
             app.UI(Sub()
+                       fSet.tbxRef.Text = ""
+                       fSet.BeginInvoke(Sub() fSet.btnOK.PerformClick())
+                   End Sub)
+            Dim box As Form = Nothing
+            Assert.True(app.Until(Function()
+                                      box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Text = "錯誤")
+                                      Return box IsNot Nothing
+                                  End Function), String.Join(" | ", App.Errors))
+            app.UI(Sub() box.Close())
+            Assert.False(app.UI(Function() fSet.IsDisposed))
+            app.UI(Sub()
+                       fSet.tbxRef.Text = strRef
                        fSet.nudVol.Value = 3
                        fSet.btnOK.PerformClick()
                    End Sub)
