@@ -1,5 +1,4 @@
 Imports System.IO
-Imports Package
 
 ''' <summary>
 ''' 交易接口規範

@@ -1,22 +1,3 @@
-Imports Microsoft.Web.WebView2.Core
-Imports System.Data.Common
-Imports System.Net.Sockets
-Imports System.Security.Cryptography
-Imports System.Windows
-Imports Package.pfmTicksMins
-Imports System.Data.Common.DbParameter
-Imports System.Text.Encoding
-Imports System.Text.Json.Serialization
-Imports System.Text.Json
-Imports System.Text.Json.Nodes
-Imports System.Net.Http.Json
-Imports System.Net.Http
-Imports System.Timers
-Imports QuoteCom.kgiQuote
-Imports TradeCom.kgiTrade
-Imports System.Threading
-Imports Timer = System.Timers.Timer
-Imports System.ComponentModel.TypeConverter
 Partial Public Class MainForm
     Inherits Form
 

@@ -1,4 +1,3 @@
-Imports System.Collections.Concurrent
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.IO

@@ -1,17 +1,4 @@
-Imports System.Collections.Concurrent
-Imports System.Diagnostics.Eventing
-Imports System.Net.NetworkInformation
-Imports System.Net.WebSockets
-Imports System.Runtime.InteropServices.JavaScript.JSType
-Imports System.Security.Cryptography
-Imports System.Text.Json.Nodes
 Imports System.Threading
-Imports System.Threading.Tasks.Dataflow
-Imports System.Windows.Forms.ComponentModel.Com2Interop
-Imports Microsoft.Web.WebView2.Core
-Imports Microsoft.Web.WebView2.WinForms
-Imports 多商品蛛網.MainForm
-Imports System.Runtime.Intrinsics
 
 Partial Public Class MainForm
 

@@ -1,8 +1,3 @@
-Imports System.Text.Json
-Imports Microsoft.Web.WebView2.Core
-Imports QuoteCom
-Imports TradeCom
-
 Partial Public Class MainForm
     Inherits Form
 

@@ -1,10 +1,4 @@
-Imports System.Data.Common
 Imports System.Net.Sockets
-Imports System.Text.Json
-Imports Microsoft.VisualBasic.FileIO
-Imports Microsoft.VisualBasic.Logging
-Imports Microsoft.Web.WebView2.Core
-Imports TradeCom
 
 Partial Public Class MainForm
     Inherits Form

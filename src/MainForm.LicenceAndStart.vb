@@ -1,9 +1,5 @@
 Imports System.IO
-Imports System.Net.Sockets
 Imports System.Security.Cryptography
-Imports System.Text.Json
-Imports System.Threading
-Imports Package
 
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form

@@ -1,16 +1,4 @@
 Imports System.Threading
-Imports Microsoft.Web.WebView2.Core
-
-Imports Package
-Imports TradeCom
-Imports System.Collections.Concurrent
-Imports System.Security.Cryptography
-Imports System.Net.Sockets
-Imports System.Web
-Imports System.Text.Encoding
-Imports System.Text.Json
-Imports Microsoft.Web.WebView2.Core.DevToolsProtocol
-Imports System.Net.Http.Json
 
 Partial Public Class MainForm
     Inherits Form

@@ -1,18 +1,6 @@
-Imports System.Collections.Concurrent
-Imports System.Data.Common
-Imports System.Diagnostics.Eventing
 Imports System.IO
-Imports System.IO.Compression
-Imports System.Net.WebSockets
 Imports System.Reflection
-Imports System.Windows.Forms.ComponentModel.Com2Interop
-Imports System.Windows.Forms.VisualStyles.VisualStyleElement
-Imports Microsoft.Web.WebView2.Core
-Imports Microsoft.Web.WebView2.WinForms
-Imports TradeCom
-Imports QuoteCom
 Imports System.Text.Json
-Imports Microsoft.VisualBasic.ApplicationServices
 
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form

@@ -1,9 +1,4 @@
-Imports System.ComponentModel
-Imports System.Drawing.Drawing2D
 Imports System.IO
-Imports System.Net.Sockets
-Imports System.Net.WebSockets
-Imports System.Reflection.Metadata
 
 Partial Public Class MainForm
     Inherits Form

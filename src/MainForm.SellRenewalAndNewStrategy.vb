@@ -1,11 +1,3 @@
-Imports System.Net.Sockets
-Imports System.Text.Json
-Imports KGI.QuoteApi
-Imports System.Linq
-Imports KGI.TradeApi
-Imports System.IO.Compression
-Imports TaifexProduct
-
 Partial Public Class MainForm
     Inherits Form
 

@@ -1,9 +1,5 @@
 Imports System.ComponentModel
-Imports System.Text.Json
 Imports System.Threading
-Imports Microsoft.Web.WebView2.Core
-Imports Microsoft.Web.WebView2.WinForms
-Imports Package
 
 ''' <summary>
 ''' Settings for one strategy. Each setter returns early on an equal value, so PropertyChanged fires

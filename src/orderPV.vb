@@ -1,5 +1,3 @@
-Imports Package
-
 ''' <summary>
 ''' Value type holding one buy and one sell price and volume pair, copied on assignment.
 ''' </summary>
