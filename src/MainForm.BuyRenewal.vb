@@ -22,12 +22,12 @@ Partial Public Class MainForm
                     If ticks_5 Is Nothing Then Exit Function
 
                     '----------------------------------
-                    '第一步：計算期望價格
+                    '計算期望價格
                     '----------------------------------
                     Dim goalPrice As Decimal = CType(drS.ref * If(isBuy, (1 / (1 + drS.stepR)), (1 + drS.stepR)) * indexValue * 10 / drS.ratio, Decimal)
 
                     '----------------------------------
-                    '第二步：取得在 list 中的第一個委託
+                    '取得在 list 中的第一個委託
                     '----------------------------------
                     Dim lstOrders As List(Of OrderEntry) = If(isBuy, drS.lstBuyOrders, drS.lstSellOrders)
                     ' With no wanted orders this is 0, so a buy goal is rounded down onto the tick
@@ -35,7 +35,7 @@ Partial Public Class MainForm
                     Dim firstOrderPrice As Decimal = lstOrders.Where(Function(o) o.Wanted).Select(Function(o) o.Price).FirstOrDefault()
 
                     '----------------------------------
-                    '第三步：依 tick 調整期望價格
+                    '依 tick 調整期望價格
                     '----------------------------------
                     Dim marginTick As Decimal = getTick(drS.instId, goalPrice)
                     If isBuy Then

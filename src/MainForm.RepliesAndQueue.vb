@@ -14,7 +14,7 @@ Partial Public Class MainForm
     Private Sub writeFilled(re As Reply)
         If Me.rbTestBroker.Checked AndAlso re.WEBID <> "" Then Return
 
-        ' 1. 用關鍵字排除日後欄位增減的問題
+        ' 用關鍵字排除日後欄位增減的問題
         Dim values As New List(Of String)()
         For Each prop In ReplyProps
             Dim rawValue = prop.GetValue(re)
@@ -31,7 +31,7 @@ Partial Public Class MainForm
         Try
             Dim filePath = Path.Combine(strPath, strFilled, $"{strFilled}.csv")
 
-            ' 2. 作為跨次過帳時要打開及關閉 不作批次紀錄 故不用 TextWriter
+            ' 作為跨次過帳時要打開及關閉 不作批次紀錄 故不用 TextWriter
             File.AppendAllText(filePath, strReply + vbCrLf)
 
         Catch ex As Exception
@@ -40,10 +40,10 @@ Partial Public Class MainForm
             Dim strT As String = Format(Now, "yyyyMMddHHmmss")
             Dim filePath2 = Path.Combine(strPath, strFilled, $"{strT}.csv")
 
-            ' 3. 主要錯誤復原
+            ' 主要錯誤復原
             addText($"寫出成交檔失敗{ex.Message}，嘗試寫到{strT}.csv")
 
-            ' 4. 失敗則在不同檔案重試 寫完隨之關閉
+            ' 失敗則在不同檔案重試 寫完隨之關閉
             Try
                 Using writer As New StreamWriter(filePath2, True)
                     writer.WriteLine(strReply)

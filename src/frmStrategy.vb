@@ -44,20 +44,20 @@ Public Class Strategy
 
         SyncLock ctsLock
             If newQuoteCts(i) IsNot Nothing Then old = newQuoteCts(i)
-            newQuoteCts(i) = fresh           ' ① 立即換新
+            newQuoteCts(i) = fresh           ' 立即換新
         End SyncLock
 
         ' Cancel and Dispose run outside the lock, so callbacks registered on the old token never
         ' run while ctsLock is held.
         If old IsNot Nothing Then
             Try
-                old.Cancel()              ' ② 安全取消舊 CTS
+                old.Cancel()              ' 安全取消舊 CTS
             Catch ex As ObjectDisposedException
             End Try
-            old.Dispose()                 ' ③ 釋放舊 CTS
+            old.Dispose()                 ' 釋放舊 CTS
         End If
 
-        Return fresh.Token                ' ④ 回傳新 Token
+        Return fresh.Token                ' 回傳新 Token
     End Function
 
     ''' <summary>
@@ -74,10 +74,10 @@ Public Class Strategy
 
             If old IsNot Nothing Then
                 Try
-                    old.Cancel()           ' 1. 立刻取消
+                    old.Cancel()           ' 立刻取消
                 Catch ex As ObjectDisposedException      ' 已被處理過就忽略
                 End Try
-                old.Dispose()                          ' 2. 釋放資源
+                old.Dispose()                          ' 釋放資源
             End If
         Next
     End Sub
