@@ -162,8 +162,8 @@ Public Class BrokerTest
             Dim datNew = CDate(time.Replace("上午", "AM").Replace("下午", "PM"))
             ' Crossing 08:45 starts a new session: the quote is dropped and rebuilt through
             ' newQuote, which also tests live orders, and no OnQuote is raised for it.
-            Dim datClose = New Date(datNew.Year, datNew.Month, datNew.Day, 8, 45, 0)
-            If datOld < datClose AndAlso datNew >= datClose Then
+            Dim datSessionOpen = New Date(datNew.Year, datNew.Month, datNew.Day, 8, 45, 0)
+            If datOld < datSessionOpen AndAlso datNew >= datSessionOpen Then
                 '換日，先刪除，再建新報價
                 dicQuote.TryRemove(instId, Nothing)
                 newQuote(instId, price, time)
@@ -187,19 +187,19 @@ Public Class BrokerTest
     Public Sub compareQandO(q0 As Quote)
         For Each o In dicOrder.Values
             If o.instId = q0.instId AndAlso o.status = "live" Then
-                Dim boolrepriced = False
+                Dim boolCrossed = False
                 If o.side = "buy" Then
-                    boolrepriced = o.price > q0.price
+                    boolCrossed = o.price > q0.price
                 Else
-                    boolrepriced = o.price < q0.price
+                    boolCrossed = o.price < q0.price
                 End If
-                If Not boolrepriced AndAlso o.side = "buy" Then
+                If Not boolCrossed AndAlso o.side = "buy" Then
                     ' The ask test needs a positive ask and ask volume.
-                    boolrepriced = o.price >= q0.ask AndAlso q0.ask > 0 AndAlso q0.avol > 0
-                ElseIf Not boolrepriced Then
-                    boolrepriced = o.price <= q0.bid AndAlso q0.bid > 0 AndAlso q0.bvol > 0
+                    boolCrossed = o.price >= q0.ask AndAlso q0.ask > 0 AndAlso q0.avol > 0
+                ElseIf Not boolCrossed Then
+                    boolCrossed = o.price <= q0.bid AndAlso q0.bid > 0 AndAlso q0.bvol > 0
                 End If
-                If boolrepriced Then
+                If boolCrossed Then
 
                     ' The fill price is the order price, except when the order sits at the up or
                     ' down limit; then the last price is used, or the order price if the last
@@ -271,18 +271,18 @@ Public Class BrokerTest
     Public Async Function DownloadAndProcessCSV(dat As Date) As Task
         ' Clearing the quotes makes the first row of each instrument go through newQuote.
         dicQuote.Clear()
-        Dim strToday = Format(dat, "yyyy_MM_dd")
+        Dim strDate = Format(dat, "yyyy_MM_dd")
         Dim zipData As Byte()
         Dim url As String
 
         '----------------Futures----------------------------
-        Dim destinationPath As String = Path.Combine(MainForm.strPath, "Downloads", $"Daily_{strToday}.zip")
+        Dim destinationPath As String = Path.Combine(MainForm.strPath, "Downloads", $"Daily_{strDate}.zip")
         ' A cached zip is reused; the download happens only when the file is missing.
         If File.Exists(destinationPath) Then
             zipData = Await Task.Run(Function() File.ReadAllBytes(destinationPath))
         Else
             Using client As New HttpClient()
-                url = $"https://www.taifex.com.tw/file/taifex/Dailydownload/DailydownloadCSV/Daily_{strToday}.zip"
+                url = $"https://www.taifex.com.tw/file/taifex/Dailydownload/DailydownloadCSV/Daily_{strDate}.zip"
                 ' 連不上下載主機（例外或逾時）也走下載失敗的路：該日沒有資料，區間回測繼續下一日
                 Using response = Await client.GetAsync(url).ContinueWith(Function(t) If(t.Status = TaskStatus.RanToCompletion, t.Result, New HttpResponseMessage(Net.HttpStatusCode.ServiceUnavailable)))
                     If response.IsSuccessStatusCode Then
@@ -290,7 +290,7 @@ Public Class BrokerTest
                         Await Task.Run(Sub() File.WriteAllBytes(destinationPath, zipData))
                     Else
                         zipData = Nothing
-                        RaiseEvent OnError($"取得{strToday}期貨資料失敗")
+                        RaiseEvent OnError($"取得{strDate}期貨資料失敗")
                     End If
                 End Using
             End Using
@@ -303,15 +303,15 @@ Public Class BrokerTest
 
                 End Using
             End Using
-            RaiseEvent OnError($"{strToday}期貨檔案完成")
+            RaiseEvent OnError($"{strDate}期貨檔案完成")
         End If
 
         '------Options-------------------------------------------
-        destinationPath = Path.Combine(MainForm.strPath, "Downloads", $"OptionsDaily_{strToday}.zip")
+        destinationPath = Path.Combine(MainForm.strPath, "Downloads", $"OptionsDaily_{strDate}.zip")
         If File.Exists(destinationPath) Then
             zipData = Await Task.Run(Function() File.ReadAllBytes(destinationPath))
         Else
-            url = $"https://www.taifex.com.tw/file/taifex/Dailydownload/OptionsDailydownloadCSV/OptionsDaily_{strToday}.zip"
+            url = $"https://www.taifex.com.tw/file/taifex/Dailydownload/OptionsDailydownloadCSV/OptionsDaily_{strDate}.zip"
             Using client As New HttpClient()
 
                 Using response = Await client.GetAsync(url).ContinueWith(Function(t) If(t.Status = TaskStatus.RanToCompletion, t.Result, New HttpResponseMessage(Net.HttpStatusCode.ServiceUnavailable)))
@@ -322,7 +322,7 @@ Public Class BrokerTest
                         ' Setting Nothing keeps the futures bytes from being parsed again as
                         ' options.
                         zipData = Nothing
-                        RaiseEvent OnError($"取得{strToday}選擇權資料失敗")
+                        RaiseEvent OnError($"取得{strDate}選擇權資料失敗")
                     End If
                 End Using
             End Using
@@ -334,7 +334,7 @@ Public Class BrokerTest
 
                 End Using
             End Using
-            RaiseEvent OnError($"{strToday}選擇權檔案完成")
+            RaiseEvent OnError($"{strDate}選擇權檔案完成")
         End If
     End Function
 

@@ -90,9 +90,9 @@ Public Interface IQuote
     ''' <summary>
     ''' 請求數據方法
     ''' </summary>
-    ''' <param name="instId">標的代碼列表</param>
+    ''' <param name="lstInstId">標的代碼列表</param>
     ''' <returns>是否成功呼叫</returns>
-    Function QueryQuotes(instId As List(Of String)) As Boolean
+    Function QueryQuotes(lstInstId As List(Of String)) As Boolean
 
     ''' <summary>
     ''' 取得幣別初始資料列表
@@ -122,12 +122,12 @@ Public Class StockFutureMapper
 
         Using reader As New StreamReader(csvFilePath)
             ' Starts False so the first line of the file, taken as the header, is skipped.
-            Dim isFirstLine As Boolean = False
+            Dim headerSkipped As Boolean = False
 
             While Not reader.EndOfStream
                 Dim line As String = reader.ReadLine()
-                If Not isFirstLine Then
-                    isFirstLine = True
+                If Not headerSkipped Then
+                    headerSkipped = True
                     Continue While
                 End If
                 ' A plain comma split with no quote handling. Any row that does not give exactly

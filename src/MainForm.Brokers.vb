@@ -49,17 +49,17 @@ Partial Public Class MainForm
     Private Async Sub kgiQuoter_OnStatus(strM As String) Handles kgiQuoter.OnStatus
         Select Case strM
             Case Is = "login_ready"
-                Dim lstKeys1 = dicQuote.Keys.ToList
-                kgiQuoter.QueryQuotes(lstKeys1)
-                kgiQuoter.subQuote(lstKeys1)
-                For Each stg In dicStrategy.Keys
+                Dim lstInstId = dicQuote.Keys.ToList
+                kgiQuoter.QueryQuotes(lstInstId)
+                kgiQuoter.subQuote(lstInstId)
+                For Each instId In dicStrategy.Keys
                     ' A failed session request is retried once; the retry's result is ignored.
-                    If Not Await kgiQuoter.getSession(stg) Then
-                        Await kgiQuoter.getSession(stg)
+                    If Not Await kgiQuoter.getSession(instId) Then
+                        Await kgiQuoter.getSession(instId)
                     End If
                 Next
                 boolConnectingQuoter = False
-                bytConnectQuoterTimes = 0
+                intConnectQuoterTimes = 0
                 Await getStockFut()
                 Invoke(Sub() pnlControl.Enabled = True)
                 addText("報價登入成功")
@@ -127,8 +127,8 @@ Partial Public Class MainForm
     Private Async Function cancelAllEffect(Optional boolClientId As Boolean = False) As Task
 
         Dim lstOut As New List(Of Task(Of Boolean))
-        For Each odr In dicOrder.Values.Where(Function(od) od.boolAsync).Select(Function(od) od.orderId)
-            lstOut.Add(CancelOrder(odr))
+        For Each strOrdId In dicOrder.Values.Where(Function(od) od.boolActive).Select(Function(od) od.orderId)
+            lstOut.Add(CancelOrder(strOrdId))
         Next
         ' Waits at most one second; cancels still pending continue unobserved.
         Await Task.WhenAny(Task.WhenAll(lstOut), Task.Delay(1000))

@@ -154,22 +154,22 @@ Partial Public Class MainForm
         If od IsNot Nothing Then
             Select Case od.status
                 Case "filled"
-                    Dim str As Strategy = Nothing
-                    dicStrategy.TryGetValue(od.instId, str)
+                    Dim drS As Strategy = Nothing
+                    dicStrategy.TryGetValue(od.instId, drS)
                     ' If no strategy matches instId, a filled row keeps the grid's colours.
-                    If str IsNot Nothing Then
+                    If drS IsNot Nothing Then
                         If od.side = "buy" Then
                             ' A buy filled exactly at the strategy's up price gets the dark
                             ' style; any other buy fill gets light blue. Sells do the same
                             ' against down.
-                            If od.price = str.up Then
+                            If od.price = drS.up Then
                                 e.CellStyle.BackColor = Color.DarkBlue
                                 e.CellStyle.ForeColor = Color.White
                             Else
                                 e.CellStyle.BackColor = Color.LightBlue
                             End If
                         Else
-                            If od.price = str.down Then
+                            If od.price = drS.down Then
                                 e.CellStyle.BackColor = Color.DarkRed
                                 e.CellStyle.ForeColor = Color.White
                             Else
@@ -233,13 +233,13 @@ Partial Public Class MainForm
     Private Sub clearCanceledOrder()
         ' ToList takes a copy of the keys, so removing entries inside the loop does not disturb
         ' the enumeration.
-        For Each fd As String In dicOrder.Keys.ToList
-            Dim od As Order = dicOrder(fd)
+        For Each strOrderId As String In dicOrder.Keys.ToList
+            Dim od As Order = dicOrder(strOrderId)
             If od.status = "canceled" Then
                 ' Detaches the handler before the order leaves the list, so later status changes
                 ' no longer reach the grid code.
                 RemoveHandler od.PropertyChanged, AddressOf od_PropertyChanged
-                dicOrder.TryRemove(fd, od)
+                dicOrder.TryRemove(strOrderId, od)
                 bindingOrder.Remove(od)
             End If
         Next
@@ -298,10 +298,10 @@ Partial Public Class MainForm
         For Each cll As DataGridViewCell In dgvStrategy.SelectedCells
             If dgvStrategy.Columns(cll.ColumnIndex).Name = "balance" Then
                 Dim rw As DataGridViewRow = dgvStrategy.Rows(cll.RowIndex)
-                Dim str As Strategy = CType(rw.DataBoundItem, Strategy)
+                Dim drS As Strategy = CType(rw.DataBoundItem, Strategy)
                 ' CInt rounds halves to even, so 2.5 becomes 2. Only cells in the "balance" column
                 ' are changed.
-                str.balance = CInt(nudInv.Value)
+                drS.balance = CInt(nudInv.Value)
             End If
         Next
     End Sub

@@ -4,10 +4,10 @@ Partial Public Class MainForm
 
 
     Async Function RenewStrategyOrders(drS As Strategy, isBuy As Boolean, indexValue As Integer, ticks_5 As Dictionary(Of Decimal, Integer)) As Task
-        Dim Bsession As String = ""
-        dicSession.TryGetValue(drS.instId, Bsession)
+        Dim session As String = ""
+        dicSession.TryGetValue(drS.instId, session)
         Dim quote As Quote
-        If drS.active AndAlso Bsession = "2" Then
+        If drS.active AndAlso session = "2" Then
             ' Orders go out only when the selected radio button matches the broker instance in
             ' use.
             If (rbKgiBroker.Checked And broker Is kgiBroker) Or (rbTestBroker.Checked And broker Is testBroker) Then

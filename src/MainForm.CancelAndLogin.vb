@@ -83,8 +83,8 @@ Partial Public Class MainForm
                 addText("測試模試不允許登入")
             Else
                 ' Reconnect counters and flags start fresh for each manual login.
-                bytConnectBrokerTimes = 0
-                bytConnectQuoterTimes = 0
+                intConnectBrokerTimes = 0
+                intConnectQuoterTimes = 0
                 boolConnectingBroker = False
                 boolConnectingQuoter = False
                 clearAllOrder()

@@ -5,17 +5,17 @@ Partial Public Class MainForm
 
     Private Async Function loginKgiQuoter() As Task
 
-        If bytConnectQuoterTimes < 2 And boolConnectingQuoter = False And boolClosing = False Then
+        If intConnectQuoterTimes < 2 And boolConnectingQuoter = False And boolClosing = False Then
             ' The wait grows with each attempt: 0 ms on the first try and 5000 ms on the second.
-            Await Task.Delay(bytConnectQuoterTimes * 5000)
-            bytConnectQuoterTimes += 1
+            Await Task.Delay(intConnectQuoterTimes * 5000)
+            intConnectQuoterTimes += 1
             If IsInternetAvailable(KGI.strHost, KGI.intPort) Then
                 boolConnectingQuoter = True
                 If kgiQuoter Is Nothing Then makeKgiQuoter()
                 If kgiQuoter.quoterStatus.ToLower = "login_ready" Then
                     addText("報價已登入")
                     boolConnectingQuoter = False
-                    bytConnectQuoterTimes = 0
+                    intConnectQuoterTimes = 0
                     BeginInvoke(
                     Sub()
                         grbMarket.Enabled = True
@@ -71,9 +71,9 @@ Partial Public Class MainForm
                 ' Opening on a weekend is recorded but never starts orders; it only logs a notice
                 ' when that product's strategy is active.
                 If {DayOfWeek.Saturday, DayOfWeek.Sunday}.Contains(Today.DayOfWeek) = True Then
-                    Dim objStragety As Strategy = Nothing
-                    If dicStrategy.TryGetValue(strInstId, objStragety) = True Then
-                        If objStragety.active = True Then addText($"{strInstId}週末不啟動下單")
+                    Dim objStrategy As Strategy = Nothing
+                    If dicStrategy.TryGetValue(strInstId, objStrategy) = True Then
+                        If objStrategy.active = True Then addText($"{strInstId}週末不啟動下單")
                     End If
                 Else
 
@@ -122,7 +122,7 @@ Partial Public Class MainForm
                     cbxTestMode.Enabled = True
                 End Sub)
                 boolConnectingBroker = False
-                bytConnectBrokerTimes = 0
+                intConnectBrokerTimes = 0
                 addText("下單登入成功")
 
                 If kgiQuoter Is Nothing Then makeKgiQuoter()
@@ -173,11 +173,11 @@ Partial Public Class MainForm
     End Function
 
     Private Async Function loginKgi() As Task
-        If bytConnectBrokerTimes < 3 Then
+        If intConnectBrokerTimes < 3 Then
             If boolConnectingBroker = False And boolClosing = False Then
                 ' There are three attempts, waiting 0, 5 and 10 seconds.
-                Await Task.Delay(bytConnectBrokerTimes * 5000)
-                bytConnectBrokerTimes += 1
+                Await Task.Delay(intConnectBrokerTimes * 5000)
+                intConnectBrokerTimes += 1
                 If IsInternetAvailable(KGI.strHost, KGI.intPort) Then
                     ' Missing credentials still use up an attempt, because the counter was raised
                     ' above.
@@ -202,8 +202,8 @@ Partial Public Class MainForm
             If MsgBox("重連次數達到三次，是否繼續嘗試？", MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton1) = MsgBoxResult.Yes Then
                 ' Choosing Yes resets both broker and quoter counters and flags, giving each a
                 ' fresh set of attempts.
-                bytConnectBrokerTimes = 0
-                bytConnectQuoterTimes = 0
+                intConnectBrokerTimes = 0
+                intConnectQuoterTimes = 0
                 boolConnectingQuoter = False
                 boolConnectingBroker = False
                 Await loginKgi()

@@ -53,7 +53,7 @@ Partial Public Class MainForm
         If Not dicOrder.ContainsKey(order.orderId) Then
             If dicOrder.Count > 9000 Then
                 Dim od As Order = Nothing
-                For Each strID In dicOrder.Where(Function(kv) Not kv.Value.boolAsync).Select(Function(kv) kv.Key).Take(5000).ToArray
+                For Each strID In dicOrder.Where(Function(kv) Not kv.Value.boolActive).Select(Function(kv) kv.Key).Take(5000).ToArray
                     dicOrder.TryRemove(strID, od)
                     bindingOrder.Remove(od)
                 Next
@@ -149,7 +149,7 @@ Partial Public Class MainForm
             Next
         Else
             For Each str As String In (From od In dicOrder.Values
-                             Where od.boolAsync AndAlso od.instId = strInstId
+                             Where od.boolActive AndAlso od.instId = strInstId
                              ).Select(Function(od) od.orderId)
 
                 lstTask.Add(CancelOrder(str))

@@ -17,22 +17,22 @@ Partial Public Class MainForm
             '開始比對下單線
             If q0 IsNot Nothing Then
                 If q.isTick Then
-                    Dim tmr As TradeMonitor = Nothing
-                    If dicTradeMonitor.TryGetValue(q.instId, tmr) Then
+                    Dim monitor As TradeMonitor = Nothing
+                    If dicTradeMonitor.TryGetValue(q.instId, monitor) Then
                         Dim buyDrS As Strategy
                         Dim sellDrS As Strategy
 
                         ' A trade at or above the ask is treated as a buy, which pauses that
                         ' strategy's sell side. A trade at or below the bid pauses its buy side.
                         If q.price >= q0.ask Then
-                            buyDrS = tmr.CaptureBuyData(q.tick)
+                            buyDrS = monitor.CaptureBuyData(q.tick)
 
                             If buyDrS IsNot Nothing Then
                                 Await MassPauseOrders(buyDrS.lstSellOrders)
                                 addText($"{q.instId} pauseAdvanceSell {buyDrS.instId}")
                             End If
                         ElseIf q.price <= q0.bid Then
-                            sellDrS = tmr.CaptureSellData(q.tick)
+                            sellDrS = monitor.CaptureSellData(q.tick)
 
                             If sellDrS IsNot Nothing Then
                                 Await MassPauseOrders(sellDrS.lstBuyOrders)
@@ -217,15 +217,15 @@ Partial Public Class MainForm
     Private Async Function updateInLine(q As Quote, q0 As Quote, drS As Strategy) As Task
         ' This throws if no TMF quote is stored yet, so a TMF quote must arrive before any bid/ask
         ' update for a strategy product.
-        Dim drTMF As Quote = dicQuote(strTMF)
+        Dim qTMF As Quote = dicQuote(strTMF)
         Dim lsTo As New List(Of Task)
         ' InLineOneSide compares the incoming bid5 with q0.bid5 before q0 is updated. The buy grid
         ' is re-priced from the TMF bid, not this product's bid.
         If InLineOneSide(q.bid5, q0.bid5, q.bid, drS.lstBuyOrders, True) Then
-            lsTo.Add(renewStrategyBuyOrders(drS, drTMF.bid, q.bid5))
+            lsTo.Add(renewStrategyBuyOrders(drS, qTMF.bid, q.bid5))
         End If
         If InLineOneSide(q.ask5, q0.ask5, q.ask, drS.lstSellOrders, False) Then
-            lsTo.Add(renewStrategySellOrders(drS, drTMF.ask, q.ask5))
+            lsTo.Add(renewStrategySellOrders(drS, qTMF.ask, q.ask5))
         End If
         If lsTo.Count > 0 Then
             Dim ta As Task = Task.WhenAll(lsTo)

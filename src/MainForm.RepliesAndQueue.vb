@@ -217,8 +217,8 @@ Partial Public Class MainForm
                 Else
                     ' Spreads the decrease over the volume ahead of the order. Example: oldVol 11,
                     ' newVol 6, ThisLine 4 gives -5 * 4 / 10 = -2, so ThisLine becomes 2.
-                    Dim totalDecrease = If(oldVol <= 1, volDelta, volDelta * order.ThisLine / (oldVol - 1))      ' 只考慮掛單量減少的情況
-                    order.ThisLine += totalDecrease
+                    Dim decreaseAhead = If(oldVol <= 1, volDelta, volDelta * order.ThisLine / (oldVol - 1))      ' 只考慮掛單量減少的情況
+                    order.ThisLine += decreaseAhead
                     ' Keeps ThisLine within 0..newVol so a large drop never makes it negative or
                     ' deeper than the tick.
                     order.ThisLine = Math.Max(0, Math.Min(newVol, order.ThisLine))
@@ -510,12 +510,12 @@ Partial Public Class MainForm
             ' Month key is the first six characters of the TXF strategy's endDay.
             Dim strM As String = dicStrategy(strTXF).endDay.Substring(0, 6)     ' 目前月份
             ' "And" rather than AndAlso, so every later request is still sent after one fails.
-            If plan.twstxToMX <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.SendReciprocateRequest(strM, plan.twstxToMX)     ' 需要新的互抵？
-            If plan.twstxToTm <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "3"c, plan.twstxToTm)       ' 大小互抵部份
-            If plan.tmToMX <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "2"c, plan.tmToMX)
-            If plan.mxResidue20 <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "1"c, plan.mxResidue20)
-            If plan.mxResidue4 <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "0"c, plan.mxResidue4)
-            If plan.mxCancel <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("MXF", strM, "Y"c, plan.mxCancel)       ' 大小互抵部份
+            If plan.tier4MX <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.SendReciprocateRequest(strM, plan.tier4MX)     ' 需要新的互抵？
+            If plan.tier3MX5TM <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "3"c, plan.tier3MX5TM)       ' 大小互抵部份
+            If plan.tier2MX10TM <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "2"c, plan.tier2MX10TM)
+            If plan.tier1MX15TM <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "1"c, plan.tier1MX15TM)
+            If plan.tier20TM <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("TXF", strM, "0"c, plan.tier20TM)
+            If plan.mxTmCancel <> 0 Then boolSuccess = boolSuccess And Me.kgiBroker.ApplyReciprocate("MXF", strM, "Y"c, plan.mxTmCancel)       ' 大小互抵部份
         End If
 
         If boolSuccess Then

@@ -15,13 +15,13 @@ Partial Public Class MainForm
                 '自設上限
                 addText($"{drS.instId} 換算指數{drS.priceInIndex}高於自設上限{drS.stopUp}")
 
-                Dim aTask = Task.Run(AddressOf drS.Message)
+                Dim tskMessage = Task.Run(AddressOf drS.Message)
                 ' Cleared before the inventory is closed, so later calls stop at the active check
                 ' and place no new orders for this strategy; its working orders are cancelled.
                 drS.active = False
                 Await clearStrategyOrders(drS)
                 Await clearInventory(drS)
-                Await aTask
+                Await tskMessage
                 saveStrategy()
             Else
                 If drS.InValue < drS.InValueDown Then
@@ -123,11 +123,11 @@ Partial Public Class MainForm
     End Sub
 
     Private Async Function addNewStrategy(ByVal strInstId As String, Optional ByVal stra As Strategy = Nothing) As Task
-        Dim quoteTXF As Quote = Nothing
+        Dim q0 As Quote = Nothing
         '檢查Quote是否備妥，未備妥先新增
-        If dicQuote.TryGetValue(strInstId, quoteTXF) Then
+        If dicQuote.TryGetValue(strInstId, q0) Then
         Else
-            quoteTXF = Await addNewQuote(strInstId)
+            q0 = Await addNewQuote(strInstId)
         End If
         If dicStrategy.ContainsKey(strInstId) Then
             ' For TXF, MXF and TMF a repeated add is expected, so no message is shown.
@@ -137,23 +137,23 @@ Partial Public Class MainForm
         Else
 
 
-            If quoteTXF IsNot Nothing Then
+            If q0 IsNot Nothing Then
 
                 If stra Is Nothing Then
                     stra = New Strategy With {.instId = strInstId}
                 End If
 
-                stra.ratio = quoteTXF.ratio
-                stra.endDay = quoteTXF.endDay
-                stra.price = quoteTXF.price
-                stra.up = quoteTXF.up
-                stra.down = quoteTXF.down
+                stra.ratio = q0.ratio
+                stra.endDay = q0.endDay
+                stra.price = q0.price
+                stra.up = q0.up
+                stra.down = q0.down
                 If dicQuote.ContainsKey(strTMF) Then
-                    Dim TMF = dicQuote(strTMF).price
-                    If TMF > 0 Then
+                    Dim tmfPrice = dicQuote(strTMF).price
+                    If tmfPrice > 0 Then
                         ' Set only when a positive TMF quote exists; Convert.ToInt32 rounds to
                         ' nearest, ties to even.
-                        stra.priceTMF = Convert.ToInt32(TMF)
+                        stra.priceTMF = Convert.ToInt32(tmfPrice)
                     End If
                 End If
 
@@ -190,7 +190,7 @@ Partial Public Class MainForm
 
                 ' endDay is compared as a yyyyMMdd string. The spread quote id takes the next
                 ' month's last two characters, e.g. an id ending "G4" gives strInstId & "/G4".
-                If Format(Now, "yyyyMMdd") = quoteTXF.endDay Then
+                If Format(Now, "yyyyMMdd") = q0.endDay Then
                     '結算日 檢查隔月商品策略是否存在，不存在則新增
                     Dim strInstId3 As String = strInstId.Substring(0, 3)
                     Dim strInstIdMonth = kgiBroker.getProductDetailList(strInstId3)(1)

@@ -84,14 +84,14 @@ lblTimer_Text:
     Private Async Sub nudCDF_ValueChanged(sender As Object, e As EventArgs) Handles nudCDF.ValueChanged
         If Not cbxTestMode.Checked Then Exit Sub
         '
-        Dim cdf As Decimal = getTick(tbxComm.Text, nudCDF.Value)
-        nudCDF.Increment = cdf
+        Dim tickSize As Decimal = getTick(tbxComm.Text, nudCDF.Value)
+        nudCDF.Increment = tickSize
         ' Decimal places follow the tick size. A tick of 0.5 shows 1 place and 0.05 shows 2.
-        nudCDF.DecimalPlaces = If(cdf >= 1, 0, If(cdf >= 0.1, 1, 2))
+        nudCDF.DecimalPlaces = If(tickSize >= 1, 0, If(tickSize >= 0.1, 1, 2))
         Dim quote As New Quote With {
             .instId = tbxComm.Text,
-            .bid = nudCDF.Value - cdf,
-            .ask = nudCDF.Value + cdf,
+            .bid = nudCDF.Value - tickSize,
+            .ask = nudCDF.Value + tickSize,
             .price = nudCDF.Value,
             .up = 1000000,
             .down = 0, .isTick = True, .isBidAsk = True, .isUpDown = True

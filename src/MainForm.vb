@@ -76,8 +76,8 @@ Partial Public Class MainForm
     ''' </summary>
     Private dicCancelCompletion As ConcurrentDictionary(Of String, TaskCompletionSource(Of Boolean))
     Private dicCommRatio As Dictionary(Of String, Integer)
-    Private bytConnectQuoterTimes As Integer
-    Private bytConnectBrokerTimes As Integer
+    Private intConnectQuoterTimes As Integer
+    Private intConnectBrokerTimes As Integer
     Private datLast As Date
 
     Private components As System.ComponentModel.IContainer

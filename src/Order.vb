@@ -181,7 +181,7 @@ Public Class Order
     ''' <summary>
     ''' 仍在券商處作用中（CancelOrder 可刪）的委託
     ''' </summary>
-    Friend ReadOnly Property boolAsync As Boolean
+    Friend ReadOnly Property boolActive As Boolean
         Get
             Return {"new", "sent", "live", "partially_filled", "canceling"}.Contains(_status)
         End Get

@@ -10,16 +10,16 @@ Module ReciprocatePlanner
     ''' <param name="mx">目前 MX 口數（可正可負）</param>
     ''' <param name="tm">目前 TM 口數（可正可負）</param>
     ''' <returns>
-    ''' (twstxToMX, twstxToTm, tmToMX, mxResidue20, mxResidue4, mxCancel, TX, (MX, TM))
+    ''' (tier4MX, tier3MX5TM, tier2MX10TM, tier1MX15TM, tier20TM, mxTmCancel, TX, (MX, TM))
     ''' </returns>
 
     Public Function SimulateOffset(tx As Integer, mx As Integer, tm As Integer) _
-    As (twstxToMX As Integer,
-        twstxToTm As Integer,
-        tmToMX As Integer,
-        mxResidue20 As Integer,
-        mxResidue4 As Integer,
-        mxCancel As Integer,
+    As (tier4MX As Integer,
+        tier3MX5TM As Integer,
+        tier2MX10TM As Integer,
+        tier1MX15TM As Integer,
+        tier20TM As Integer,
+        mxTmCancel As Integer,
         Tx_Final As Integer,
         MXTM_Final As (Integer, Integer))
 
@@ -74,7 +74,7 @@ Module ReciprocatePlanner
                                 mxPerUnit As Integer,
                                 tmPerUnit As Integer) As Integer
         ' 傳回與 wTX 同向的對抗量（符號與其一致）；方向不允許則 0
-        Dim avan As Integer = 0
+        Dim matched As Integer = 0
 
         If wTX > 0 Then
             Dim allow As Boolean = True
@@ -88,12 +88,12 @@ Module ReciprocatePlanner
                 Dim tmAvail As Integer = If(tmPerUnit = 0, Integer.MaxValue, Math.Abs(wTM) \ tmPerUnit)
                 ' Example: TX 1, MX -2, TM -10 at mix 2/10 matches 1 unit and leaves all three at
                 ' 0.
-                Dim avanPos As Integer = Math.Min(txAvail, Math.Min(mxAvail, tmAvail))
-                If avanPos > 0 Then
-                    avan = avanPos
-                    wTX -= avanPos
-                    If mxPerUnit > 0 Then wMX += mxPerUnit * avanPos
-                    If tmPerUnit > 0 Then wTM += tmPerUnit * avanPos
+                Dim matchedPos As Integer = Math.Min(txAvail, Math.Min(mxAvail, tmAvail))
+                If matchedPos > 0 Then
+                    matched = matchedPos
+                    wTX -= matchedPos
+                    If mxPerUnit > 0 Then wMX += mxPerUnit * matchedPos
+                    If tmPerUnit > 0 Then wTM += tmPerUnit * matchedPos
                 End If
             End If
 
@@ -105,17 +105,17 @@ Module ReciprocatePlanner
                 Dim txAvail As Integer = Math.Abs(wTX)
                 Dim mxAvail As Integer = If(mxPerUnit = 0, Integer.MaxValue, Math.Abs(wMX) \ mxPerUnit)
                 Dim tmAvail As Integer = If(tmPerUnit = 0, Integer.MaxValue, Math.Abs(wTM) \ tmPerUnit)
-                Dim avanNeg As Integer = Math.Min(txAvail, Math.Min(mxAvail, tmAvail))
-                If avanNeg > 0 Then
-                    avan = -avanNeg
-                    wTX += avanNeg           ' TX 朝 0 方向移動
-                    If mxPerUnit > 0 Then wMX -= mxPerUnit * avanNeg
-                    If tmPerUnit > 0 Then wTM -= tmPerUnit * avanNeg
+                Dim matchedNeg As Integer = Math.Min(txAvail, Math.Min(mxAvail, tmAvail))
+                If matchedNeg > 0 Then
+                    matched = -matchedNeg
+                    wTX += matchedNeg           ' TX 朝 0 方向移動
+                    If mxPerUnit > 0 Then wMX -= mxPerUnit * matchedNeg
+                    If tmPerUnit > 0 Then wTM -= tmPerUnit * matchedNeg
                 End If
             End If
         End If
 
-        Return avan
+        Return matched
     End Function
 
 End Module

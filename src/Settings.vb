@@ -94,9 +94,9 @@ Public Class Settings
     Dim drS As Strategy
 
     Private Async Sub Settings_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim externalAppFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "SpiderWebView2")
+        Dim userDataFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "SpiderWebView2")
         ' Every Load replaces the shared environment.
-        webEnv = Await CoreWebView2Environment.CreateAsync(Nothing, externalAppFolder)
+        webEnv = Await CoreWebView2Environment.CreateAsync(Nothing, userDataFolder)
         Me.Text = $"{drS.instId}"
         Await InitSettingsWebViewAsync()
     End Sub

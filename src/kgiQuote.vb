@@ -125,7 +125,7 @@ Public Class kgiQuote
     End Sub
 
     Private tcsQueryClosePrice As TaskCompletionSource(Of Boolean) = Nothing
-    Private recoverData As Integer = 0
+    Private recoverCount As Integer = 0
     Private tcsSession As New Dictionary(Of String, TaskCompletionSource(Of Boolean))
 
     Private Sub qcom_OnGetStatus(sender As Object, status As COM_STATUS, msg() As Byte)
@@ -151,8 +151,8 @@ Public Class kgiQuote
 
             Case COM_STATUS.CS_TEST_MODE
             Case COM_STATUS.CS_RECOVERY_DATA
-                recoverData += 1
-                If recoverData = 2 Then
+                recoverCount += 1
+                If recoverCount = 2 Then
                     If tcsQueryClosePrice IsNot Nothing Then tcsQueryClosePrice.SetResult(True)
                 End If
 
@@ -176,7 +176,7 @@ Public Class kgiQuote
             RaiseEvent OnError("QueryClosePrice timeout")
         End If
         tcsQueryClosePrice = Nothing
-        recoverData = 0
+        recoverCount = 0
 
     End Function
 

@@ -17,7 +17,7 @@ Public Class VirtualBrokerTests
     ''' 作用中委託的價格（由高到低）
     ''' </summary>
     Friend Shared Function working(app As App, strSide As String) As Decimal()
-        Return app.UI(Function() orders(app).Values.Where(Function(o) o.instId = CDF AndAlso o.side = strSide AndAlso o.boolAsync).
+        Return app.UI(Function() orders(app).Values.Where(Function(o) o.instId = CDF AndAlso o.side = strSide AndAlso o.boolActive).
                           Select(Function(o) o.price).OrderByDescending(Function(p) p).ToArray())
     End Function
 
