@@ -150,8 +150,7 @@ Partial Public Class MainForm
                     Await CancelListOrders(drS.lstBuyOrders)
 
                     ' 依設定決定超過上軌後的處理方式
-                    Dim afUpStr As String = drS.afterUp
-                    Select Case afUpStr
+                    Select Case drS.afterUp
                         Case "暫停"
                         Case "跟隨"
                             ' 跟隨 only ever moves ref down.

@@ -179,7 +179,6 @@ Partial Public Class MainForm
     End Function
 
     Private Async Sub cbInstId_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cbInstId.SelectedIndexChanged
-        Dim strSelectInstId As String = cbInstId.Text
         Await addNewQuote(cbInstId.Text)
     End Sub
 

@@ -112,8 +112,7 @@ Partial Public Class MainForm
 #Region "交易"
 
     Private Async Sub kgiBroker_OnLogin(strMsg As String) Handles kgiBroker.OnLogin
-        Dim strTemp As String = strMsg
-        Select Case strTemp
+        Select Case strMsg
             Case "login_ready"
                 '登入成功
                 BeginInvoke(

@@ -160,9 +160,8 @@ Partial Public Class MainForm
         Dim taskDelay = Task.Delay(1000)
         ' The result completes after at most about one second. Cancels still pending keep running,
         ' and the caller cannot tell which task finished first.
-        Dim res = Task.WhenAny(taskAll, taskDelay)
         '' 如果taskDelay先完成，則表示取消時間已使用完畢，立即釋放調用await的函數
-        Return res
+        Return Task.WhenAny(taskAll, taskDelay)
     End Function
     Private Sub clearAllOrder()
         ' Keys are snapshotted with ToList so entries can be removed during the loop.

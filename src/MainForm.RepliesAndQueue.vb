@@ -17,7 +17,6 @@ Partial Public Class MainForm
         ' 用關鍵字排除日後欄位增減的問題
         Dim values As New List(Of String)()
         For Each prop In ReplyProps
-            Dim rawValue = prop.GetValue(re)
             ' 根據 CSV 規則，把任何可能影響格式的逗號 / 換行 / 雙引號做轉義
             Dim s = If(prop.GetValue(re)?.ToString(), "")
             If s.IndexOfAny(New Char() {","c, """"c, ControlChars.Lf, ControlChars.Cr}) > -1 Then
@@ -467,11 +466,10 @@ Partial Public Class MainForm
                 ' 2,500,000 / (20,000*10) = 12.5, giving 12.
                 Dim m As Integer = CInt(Fix((nTotal + nIndices) / (dicQuote(strTMF).price * 10D)))
                 Dim n As Integer = Math.Abs(m)
-                Dim checkTask As Task
                 If n > 0 Then
-                    checkTask = CancelAll(strTXF)
-                    checkTask = CancelAll(strMXF)
-                    checkTask = CancelAll(strTMF)
+                    CancelAll(strTXF)
+                    CancelAll(strMXF)
+                    CancelAll(strTMF)
 
                     ' 計算TMF
                     Dim nTXF As Integer = n \ 20

@@ -2,7 +2,6 @@ Partial Public Class MainForm
     Inherits Form
 
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths
 
     Private Async Function renewStrategySellOrders(ByVal drS As Strategy, ByVal TMFask As Integer, ticks_5 As Dictionary(Of Decimal, Integer)) As Task
         Dim session As String = ""
@@ -78,12 +77,10 @@ Partial Public Class MainForm
 
             If dicOrder.TryGetValue(o.OrderId, order) Then
                 If order.bookId <> "" Then
-                    If order.bookId <> "" Then
-                        cancelList.Add(CancelOrder(o.OrderId))
-                        ' An order leaves the list as soon as its cancel is sent, whatever the
-                        ' cancel result turns out to be.
-                        orderList.Remove(o)
-                    End If
+                    cancelList.Add(CancelOrder(o.OrderId))
+                    ' An order leaves the list as soon as its cancel is sent, whatever the
+                    ' cancel result turns out to be.
+                    orderList.Remove(o)
                 End If
             End If
 
@@ -131,7 +128,7 @@ Partial Public Class MainForm
         End If
         If dicStrategy.ContainsKey(strInstId) Then
             ' For TXF, MXF and TMF a repeated add is expected, so no message is shown.
-            If {"TXF", "MXF", "TMF"}.Contains(Mid(strInstId, 1, 3)) = False Then
+            If strIndices.Contains(Mid(strInstId, 1, 3)) = False Then
                 addText($"已存在{strInstId}的策略")
             End If
         Else
@@ -171,7 +168,7 @@ Partial Public Class MainForm
                     Dim tgtRow = dgvStrategy.Rows(bindingStrategy.Count - 1)
 
                     '股票期貨
-                    If {"TXF", "MXF", "TMF"}.Contains(Mid(strInstId, 1, 3)) = True Then
+                    If strIndices.Contains(Mid(strInstId, 1, 3)) = True Then
                         tgtRow.Cells("Details").Value = ""
                         tgtRow.Cells("Orders").Value = ""
                         tgtRow.Cells("Details").Style.BackColor = Color.FromArgb(160, 160, 160)
@@ -185,7 +182,6 @@ Partial Public Class MainForm
 
                         dicTradeMonitor(strInstId) = New TradeMonitor(stra)
                     End If
-                    tgtRow = Nothing
                 End If
 
                 ' endDay is compared as a yyyyMMdd string. The spread quote id takes the next
@@ -211,7 +207,6 @@ Partial Public Class MainForm
 
     End Function
 
-#Enable Warning BC42105 ' Function doesn't return a value on all code paths
 #Enable Warning BC42105 ' Function doesn't return a value on all code paths
 
 End Class

@@ -104,8 +104,7 @@ lblTimer_Text:
         If Not cbxTestMode.Checked Then Exit Sub
         '
         ' {TXF, MXF, TMF}
-        Dim coms As String() = {"TXF", "MXF", "TMF"}
-        For Each com As String In coms
+        For Each com As String In strIndices
             ' First throws if no strategy key starts with this prefix.
             Dim instId As String = (From n In dicStrategy.Keys Where n.Substring(0, 3) = com).First
             Dim quote As New Quote With {

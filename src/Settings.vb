@@ -97,7 +97,7 @@ Public Class Settings
         Dim userDataFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "SpiderWebView2")
         ' Every Load replaces the shared environment.
         webEnv = Await CoreWebView2Environment.CreateAsync(Nothing, userDataFolder)
-        Me.Text = $"{drS.instId}"
+        Me.Text = drS.instId
         Await InitSettingsWebViewAsync()
     End Sub
 
