@@ -6,8 +6,6 @@ Imports System.Security.Cryptography
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 
-    '為 Windows Form 設計工具的必要項
-
     Private WithEvents quoter As IQuote
     Private WithEvents kgiQuoter As kgiQuote
 

@@ -158,7 +158,7 @@ Partial Public Class MainForm
                 If q.bid <> q0.bid Then q0.bid = q.bid
                 If q.ask <> q0.ask Then q0.ask = q.ask
                 ' With no trade price yet, the mid is used only if bid and ask are positive,
-                ' inside the limits and below 1,000000. Example: bid 100, ask 102 gives 101.
+                ' inside the limits and below 1,000,000. Example: bid 100, ask 102 gives 101.
                 If q0.price = 0 AndAlso q0.bid > 0 AndAlso q0.bid >= q0.down AndAlso q0.bid < 1000000 AndAlso q0.ask <= q0.up AndAlso q0.ask < 1000000 AndAlso q0.ask > 0 Then _
                 q0.price = (q.bid + q.ask) / 2
                 If q.bvol <> q0.bvol Then q0.bvol = q.bvol
